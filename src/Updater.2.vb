@@ -2,11 +2,6 @@ Imports System.Xml
 
 Partial Public Class Updater
 
-    ''' <summary>
-    ''' Registry key that SyvonixVistaServers reads the two manager port values from.
-    ''' </summary>
-    Private Const REG_PATH As String = "SOFTWARE\Jane Example\SyvonixVistaCmn\"
-
 #Region " New system "
 
     ''' <summary>

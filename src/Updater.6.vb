@@ -17,15 +17,6 @@ Imports SynchroServer = SyvonixExchange.Server.SynchroServer
 
 Partial Public Class Updater
 
-#Region "Declarations"
-
-    ''' <summary>
-    ''' UpdateApplicationSettings reads this key and then deletes it.
-    ''' </summary>
-    Const REG_PATH = "SOFTWARE\Sample Vendor\SyvonixVistaCmn\"
-
-#End Region
-
 #Region "Update portfolio"
 
     ''' <summary>Get the update portfolio item query from the 5.2 update query</summary>

@@ -1,0 +1,9 @@
+' Stand-in for the SyvonixAnalysis part of SyvonixVistaCmn.dll: the kinds of sub-population.
+Namespace SyvonixAnalysis
+
+    Public Enum ePopulationType
+        SystemSubpopulation = 0
+        UserSubpopulation = 1
+    End Enum
+
+End Namespace

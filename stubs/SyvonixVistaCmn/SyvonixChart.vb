@@ -1,0 +1,24 @@
+' Stand-in for the SyvonixChart part of SyvonixVistaCmn.dll: chart engines and templates.
+Namespace SyvonixChart
+
+    Public Enum eChartEngine
+        ceOrina = 0
+        ceTechnic = 1
+    End Enum
+
+    Public Interface IChartTemplate
+        ReadOnly Property Id() As Integer
+        ReadOnly Property Name() As String
+    End Interface
+
+    Public NotInheritable Class ChartTemplateFactory
+        Private Sub New()
+        End Sub
+
+        ''' <summary>The AV_ChartTemplates row of the default database.</summary>
+        Public Shared Function GetChartTemplate(ByVal ChartTemplateId As Integer) As IChartTemplate
+            Throw New NotImplementedException("Issue 6: survey conversions")
+        End Function
+    End Class
+
+End Namespace

@@ -1,0 +1,19 @@
+' Stand-in for the SyvonixStyleSheet part of SyvonixVistaCmn.dll: table styles.
+Namespace SyvonixStyleSheet
+
+    Public Interface ITabStyle
+        ReadOnly Property Id() As Integer
+        ReadOnly Property Name() As String
+    End Interface
+
+    Public NotInheritable Class TabStyleFactory
+        Private Sub New()
+        End Sub
+
+        ''' <summary>The AV_TabStyles row of the default database.</summary>
+        Public Shared Function GetTabStyle(ByVal TabStyleId As Integer) As ITabStyle
+            Throw New NotImplementedException("Issue 6: survey conversions")
+        End Function
+    End Class
+
+End Namespace
