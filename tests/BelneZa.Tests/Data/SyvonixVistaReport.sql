@@ -1,0 +1,2 @@
+-- The report database of the try.
+CREATE TABLE Events (EventId LONG, EventDate DOUBLE);
