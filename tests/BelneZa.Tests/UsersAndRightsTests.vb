@@ -1,0 +1,68 @@
+Imports System.Reflection
+
+''' <summary>The encryption of the users' details and the migration of the rights.</summary>
+Public Class UsersAndRightsTests
+
+    ''' <summary>Decrypts with the program's own key and cipher (Updater.csEncryptData).</summary>
+    Private Shared Function Decrypt(ByVal Value As String) As String
+        Dim Key As String = CStr(GetType(BelneZa.Updater).GetField("DATABASE_ENCRYPT_KEY", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing))
+        Dim Cipher As Type = GetType(BelneZa.Updater).GetNestedType("csEncryptData", BindingFlags.NonPublic)
+        Return CStr(Cipher.GetMethod("DecryptData").Invoke(Nothing, {Key, Value}))
+    End Function
+
+    <Fact>
+    Public Sub PlainUsersAreEncryptedAndEncryptedOnesLeft()
+        Using Site As New TestSite()
+            Const USER_SQL As String = "INSERT INTO AV_Users (UserId, UserName, UserLogin, UserPassword, UserEmail, LanguageId, isDeleted) VALUES "
+            Site.Execute("SyvonixVista.mdb", USER_SQL & "(3, 'Carol', 'carol', 'c+3', 'carol@example.com', -1, 0)")
+            Assert.Equal(0, Site.Run("/IgnoreErrors"))
+            Dim Carol As List(Of String) = Site.Rows("SyvonixVista.mdb", "SELECT * FROM AV_Users WHERE UserId=3")
+
+            Site.Execute("SyvonixVista.mdb", USER_SQL & "(1, 'Alice', 'alice', 'secret', 'alice@example.com', 2057, 0), (2, 'Bob', 'bob', 'p''w', 'bob@example.com', 2057, 0)")
+            Assert.Equal(0, Site.Run("/IgnoreErrors"))
+            Dim Users As List(Of String) = Site.Rows("SyvonixVista.mdb", "SELECT UserName, UserLogin, UserPassword, UserEmail FROM AV_Users ORDER BY UserId")
+            Assert.Equal({"Alice|alice|secret|alice@example.com", "Bob|bob|p'w|bob@example.com", "Carol|carol|c+3|carol@example.com"},
+                         Users.Select(Function(Row) String.Join("|", Row.Split("|"c).Select(AddressOf Decrypt))))
+            Assert.DoesNotContain("alice@example.com", Users(0))
+            Assert.Equal(Carol, Site.Rows("SyvonixVista.mdb", "SELECT * FROM AV_Users WHERE UserId=3"))
+            Assert.Contains("Re-encrypt the information of user 'Alice (1)'", TestSite.Log)
+            Assert.Contains("Re-encrypt the information of user 'Bob (2)'", TestSite.Log)
+            Assert.DoesNotContain("Carol", TestSite.Log)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RightsAreMigratedToTheirStructureOnce()
+        Using Site As New TestSite()
+            Site.Execute("SyvonixVista.mdb", "ALTER TABLE AV_Rights ADD COLUMN isShowProfileColumns YESNO; INSERT INTO AV_Rights (RightId, RightName) VALUES (1, 'Administrator'), (2, 'Analyst'); INSERT INTO AV_Right_Options (RightId) VALUES (1), (2)")
+            For Each Table As String In {"AV_Rights", "AV_Right_Options"}
+                For Each Column As String In Site.Columns("SyvonixVista.mdb", Table)
+                    Site.Execute("SyvonixVista.mdb", "UPDATE " & Table & " SET [" & Column & "]=-1 WHERE [" & Column & "] IS NULL")
+                Next
+            Next
+            Site.Execute("SyvonixVista.mdb", "UPDATE AV_Rights SET isShowProfileColumns=0, MaxFolderCount=7, FolderSaveLevel=2 WHERE RightId=2")
+            Assert.Equal(0, Site.Run("/IgnoreErrors"))
+
+            Dim Definitions As List(Of String) = Site.Rows("SyvonixVista.mdb", "SELECT Definition FROM AV_Rights ORDER BY RightId")
+            Dim Analyst As New Xml.XmlDocument
+            Analyst.LoadXml(Definitions(1))
+            Dim Item As Func(Of String, Xml.XmlElement) = Function(XPath) CType(Analyst.SelectSingleNode("/Right/" & XPath), Xml.XmlElement)
+            Assert.Equal("False", Item("Analyse/Item[@Name='ProfileColumns']").GetAttribute("Visible"))
+            Assert.Equal("7", Item("Analyse/Item[@Name='Portfolio']").GetAttribute("MaxUnits"))
+            Assert.Equal("2", Item("Analyse/Item[@Name='Portfolio']").GetAttribute("Level"))
+            For Each XPath As String In {"Analyse/Item[@Name='Settings']/Item[@Name='SettingsExport']", "Analyse/Item[@Name='Settings']/Item[@Name='SettingsChart']",
+                                        "Analyse/Item[@Name='OpenResponses']", "Authentication/Item[@Name='DisableEulaOnActivation']",
+                                        "Authentication/Item[@Name='AutoReconnectSession']", "Administration/Item[@Name='Servers']"}
+                Assert.NotNull(Item(XPath))
+            Next
+            Assert.Contains("<Item Name=""Administration"" Visible=""True"" Level=""4""", Definitions(0))
+            Assert.DoesNotContain("MaxFolderCount", Site.Columns("SyvonixVista.mdb", "AV_Rights"))
+            Assert.Empty(Site.Rows("SyvonixVista.mdb", "SELECT name FROM sqlite_master WHERE name='AV_Right_Options'"))
+
+            Assert.Equal(0, Site.Run("/IgnoreErrors"))
+            Assert.Equal(Definitions, Site.Rows("SyvonixVista.mdb", "SELECT Definition FROM AV_Rights ORDER BY RightId"))
+            Assert.DoesNotContain("Updating the right '", TestSite.Log)
+        End Using
+    End Sub
+
+End Class
