@@ -161,6 +161,7 @@ Partial Public Class Updater
 				For j = 0 To ListOfTranslation.Count - 1
 					tiTranslationItem = CType(ListOfTranslation(j), TranslationItem)
 					If (Not ht.ContainsKey(tiTranslationItem.Key)) Then
+						tiTranslationItem.LanguageId = Lg.Id
 						QueryTransaction.Add(tiTranslationItem.ToInsertQuery())
 					End If
 				Next
@@ -170,7 +171,7 @@ Partial Public Class Updater
 				Dim htINT As SyvonixCommon.HashList = Me.GetTranslations(Lg.Id)
 				Dim j As Integer = 0
 				Dim tiTranslationItem As TranslationItem
-				For j = 0 To ListOfTranslation.Count - 1
+				For j = 0 To htINT.Count - 1
 					tiTranslationItem = CType(htINT(j), TranslationItem)
 					If (Not ht.ContainsKey(tiTranslationItem.Key)) Then
 						QueryTransaction.Add(tiTranslationItem.ToInsertQuery())

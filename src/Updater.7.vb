@@ -522,7 +522,7 @@ Partial Public Class Updater
 
             'retrive datas
             Try
-                While lngInputLength >= lngBytesProcessed
+                While lngInputLength > lngBytesProcessed
 
                     objDecrypt.Write(bytDecrypted, 0, bytDecrypted.Length)
 

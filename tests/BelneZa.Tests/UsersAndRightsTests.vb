@@ -18,10 +18,10 @@ Public Class UsersAndRightsTests
             Assert.Equal(0, Site.Run("/IgnoreErrors"))
             Dim Carol As List(Of String) = Site.Rows("SyvonixVista.mdb", "SELECT * FROM AV_Users WHERE UserId=3")
 
-            Site.Execute("SyvonixVista.mdb", USER_SQL & "(1, 'Alice', 'alice', 'secret', 'alice@example.com', 2057, 0), (2, 'Bob', 'bob', 'p''w', 'bob@example.com', 2057, 0)")
+            Site.Execute("SyvonixVista.mdb", USER_SQL & "(1, 'Alice', 'alice', 'secret', 'alice@example.com', 2057, 0), (2, 'Bob', 'bob', 'p''w', 'bob@example.com', 2057, 0), (4, 'Dave', 'dave', 'pw', NULL, 2057, 0)")
             Assert.Equal(0, Site.Run("/IgnoreErrors"))
             Dim Users As List(Of String) = Site.Rows("SyvonixVista.mdb", "SELECT UserName, UserLogin, UserPassword, UserEmail FROM AV_Users ORDER BY UserId")
-            Assert.Equal({"Alice|alice|secret|alice@example.com", "Bob|bob|p'w|bob@example.com", "Carol|carol|c+3|carol@example.com"},
+            Assert.Equal({"Alice|alice|secret|alice@example.com", "Bob|bob|p'w|bob@example.com", "Carol|carol|c+3|carol@example.com", "Dave|dave|pw|"},
                          Users.Select(Function(Row) String.Join("|", Row.Split("|"c).Select(AddressOf Decrypt))))
             Assert.DoesNotContain("alice@example.com", Users(0))
             Assert.Equal(Carol, Site.Rows("SyvonixVista.mdb", "SELECT * FROM AV_Users WHERE UserId=3"))
