@@ -100,7 +100,7 @@ Public Class UpgradeTests
             Dim Lines() As String = File.ReadAllLines(Path.Combine(AppContext.ApplicationPath, "BelneZaERROR.log"))
             Dim i As Integer = Array.FindIndex(Lines, Function(Line) Line.StartsWith("ERROR: The survey 'Lacked[2]'"))
             Assert.True(i > 0)
-            Assert.StartsWith("--- ", Lines(i - 1))
+            Assert.Contains(BelneZa.Updater.PREFIX_ITEM_MESSAGE, Lines(i - 1))
             Assert.DoesNotContain("'Held[1]'", TestSite.ErrorLog)
         End Using
     End Sub
