@@ -305,7 +305,57 @@ Namespace Analysis.XTab
         End Sub
 
         Public Shared Function GetDefinition() As IXTabDefinition
-            Throw New NotImplementedException("Issue 6: survey conversions")
+            Return New XTabDefinition()
+        End Function
+    End Class
+
+    ''' <summary>The level, sub-population, weighting and universe of a cross-tab; its key is "1;0;2;-1".</summary>
+    Friend Class XTabProperties
+        Implements IXTabProperties
+        Public Property Level As Integer
+        Public Property SubPopulation As Integer
+        Public Property Weighting As Integer
+        Public Property Universe As Integer
+
+        Public Sub FromKey(ByVal Key As String) Implements IXTabProperties.FromKey
+            Dim Values() As Integer = Array.ConvertAll(Key.Split(";"c), Function(Part) CInt(Val(Part)))
+            ReDim Preserve Values(3)
+            Level = Values(0)
+            SubPopulation = Values(1)
+            Weighting = Values(2)
+            Universe = Values(3)
+        End Sub
+    End Class
+
+    Friend Class XTabDefinition
+        Implements IXTabDefinition
+        Public Property TabStyle As SyvonixStyleSheet.ITabStyle Implements IXTabDefinition.TabStyle
+        Public Property Title As String = String.Empty Implements IXTabDefinition.Title
+        Public ReadOnly Property Properties As IXTabProperties = New XTabProperties Implements IXTabDefinition.Properties
+        Public Property Settings As IXTabSettings Implements IXTabDefinition.Settings
+        Public Property ChartTemplate As SyvonixChart.IChartTemplate Implements IXTabDefinition.ChartTemplate
+        Public Property QuestionsInRow As SyvonixSurvey.IQuestionCollection Implements IXTabDefinition.QuestionsInRow
+        Public Property QuestionsInColumn As SyvonixSurvey.IQuestionCollection Implements IXTabDefinition.QuestionsInColumn
+        Public Property QuestionsInEdge As SyvonixSurvey.IQuestionCollection Implements IXTabDefinition.QuestionsInEdge
+
+        ''' <summary>
+        ''' &lt;XTab Title="..." TabStyleId="..." SettingsId="..." ChartTemplateId="..."&gt;&lt;Properties ... /&gt;
+        ''' &lt;QuestionsInRow&gt;&lt;Questions&gt;...&lt;/QuestionsInRow&gt;, QuestionsInColumn, QuestionsInEdge&lt;/XTab&gt;
+        ''' </summary>
+        Public Function ToXml(ByVal Doc As XmlDocument) As XmlElement
+            Dim Node As XmlElement = Doc.CreateElement("XTab")
+            Node.SetAttribute("Title", Title)
+            If TabStyle IsNot Nothing Then Node.SetAttribute("TabStyleId", TabStyle.Id.ToString())
+            If Settings IsNot Nothing Then Node.SetAttribute("SettingsId", Settings.Id.ToString())
+            If ChartTemplate IsNot Nothing Then Node.SetAttribute("ChartTemplateId", ChartTemplate.Id.ToString())
+            Node.AppendChild(OptionsXml.ToXml(Doc, "Properties", Properties))
+            Dim Axes() As SyvonixSurvey.IQuestionCollection = {QuestionsInRow, QuestionsInColumn, QuestionsInEdge}
+            Dim Names() As String = {"QuestionsInRow", "QuestionsInColumn", "QuestionsInEdge"}
+            For i As Integer = 0 To 2
+                Dim Axis As XmlNode = Node.AppendChild(Doc.CreateElement(Names(i)))
+                If Axes(i) IsNot Nothing Then Axis.InnerXml = Axes(i).ToXml()
+            Next
+            Return Node
         End Function
     End Class
 
@@ -315,7 +365,7 @@ Namespace Analysis.XTab
 
         ''' <summary>The AV_Settings row of the default database.</summary>
         Public Shared Function GetSettings(ByVal SettingsId As Integer) As IXTabSettings
-            Throw New NotImplementedException("Issue 6: survey conversions")
+            Return SyvonixDAL.NamedRow.Read("AV_Settings", "SettingsId", "Caption", SettingsId)
         End Function
     End Class
 

@@ -17,7 +17,7 @@ Namespace SyvonixChart
 
         ''' <summary>The AV_ChartTemplates row of the default database.</summary>
         Public Shared Function GetChartTemplate(ByVal ChartTemplateId As Integer) As IChartTemplate
-            Throw New NotImplementedException("Issue 6: survey conversions")
+            Return SyvonixDAL.NamedRow.Read("AV_ChartTemplates", "ChartTemplateId", "Name", ChartTemplateId)
         End Function
     End Class
 

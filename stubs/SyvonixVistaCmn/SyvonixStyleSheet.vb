@@ -12,7 +12,7 @@ Namespace SyvonixStyleSheet
 
         ''' <summary>The AV_TabStyles row of the default database.</summary>
         Public Shared Function GetTabStyle(ByVal TabStyleId As Integer) As ITabStyle
-            Throw New NotImplementedException("Issue 6: survey conversions")
+            Return SyvonixDAL.NamedRow.Read("AV_TabStyles", "TabStyleId", "Name", TabStyleId)
         End Function
     End Class
 
