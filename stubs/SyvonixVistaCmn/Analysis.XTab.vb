@@ -286,7 +286,6 @@ Namespace Analysis.XTab
 
     Public Interface IXTabSettings
         ReadOnly Property Id() As Integer
-        ReadOnly Property Name() As String
     End Interface
 
     Public Interface IXTabDefinition
@@ -365,7 +364,7 @@ Namespace Analysis.XTab
 
         ''' <summary>The AV_Settings row of the default database.</summary>
         Public Shared Function GetSettings(ByVal SettingsId As Integer) As IXTabSettings
-            Return SyvonixDAL.NamedRow.Read("AV_Settings", "SettingsId", "Caption", SettingsId)
+            Return SyvonixDAL.TableRow.Read("AV_Settings", "SettingsId", SettingsId)
         End Function
     End Class
 

@@ -2,7 +2,6 @@
 Namespace SyvonixAnalysis
 
     Public Enum ePopulationType
-        SystemSubpopulation = 0
         UserSubpopulation = 1
     End Enum
 

@@ -8,7 +8,6 @@ Namespace SyvonixChart
 
     Public Interface IChartTemplate
         ReadOnly Property Id() As Integer
-        ReadOnly Property Name() As String
     End Interface
 
     Public NotInheritable Class ChartTemplateFactory
@@ -17,7 +16,7 @@ Namespace SyvonixChart
 
         ''' <summary>The AV_ChartTemplates row of the default database.</summary>
         Public Shared Function GetChartTemplate(ByVal ChartTemplateId As Integer) As IChartTemplate
-            Return SyvonixDAL.NamedRow.Read("AV_ChartTemplates", "ChartTemplateId", "Name", ChartTemplateId)
+            Return SyvonixDAL.TableRow.Read("AV_ChartTemplates", "ChartTemplateId", ChartTemplateId)
         End Function
     End Class
 

@@ -368,17 +368,16 @@ Namespace SyvonixDAL
         End Sub
     End Class
 
-    ''' <summary>The id and name of one row of a table, or Nothing when the default database lacks it.</summary>
-    Friend Class NamedRow
+    ''' <summary>One row of a table, by its id, or Nothing when the default database lacks it.</summary>
+    Friend Class TableRow
         Implements SyvonixStyleSheet.ITabStyle, SyvonixChart.IChartTemplate, Analysis.XTab.IXTabSettings
         Private m_Id As Integer
-        Private m_Name As String
 
-        Public Shared Function Read(ByVal TableName As String, ByVal IdField As String, ByVal NameField As String, ByVal Id As Integer) As NamedRow
-            Dim Reader As IDataReader = QueryFactory.GetQuery().GetReader("SELECT [" & NameField & "] FROM [" & TableName & "] WHERE [" & IdField & "]=@p0", Id)
+        Public Shared Function Read(ByVal TableName As String, ByVal IdField As String, ByVal Id As Integer) As TableRow
+            Dim Reader As IDataReader = QueryFactory.GetQuery().GetReader("SELECT [" & IdField & "] FROM [" & TableName & "] WHERE [" & IdField & "]=@p0", Id)
             If Reader Is Nothing Then Return Nothing
             Try
-                If Reader.Read() Then Return New NamedRow With {.m_Id = Id, .m_Name = Reader(0) & ""}
+                If Reader.Read() Then Return New TableRow With {.m_Id = Id}
                 Return Nothing
             Finally
                 Reader.Close()
@@ -388,12 +387,6 @@ Namespace SyvonixDAL
         Public ReadOnly Property Id() As Integer Implements SyvonixStyleSheet.ITabStyle.Id, SyvonixChart.IChartTemplate.Id, Analysis.XTab.IXTabSettings.Id
             Get
                 Return m_Id
-            End Get
-        End Property
-
-        Public ReadOnly Property Name() As String Implements SyvonixStyleSheet.ITabStyle.Name, SyvonixChart.IChartTemplate.Name, Analysis.XTab.IXTabSettings.Name
-            Get
-                Return m_Name
             End Get
         End Property
     End Class

@@ -3,7 +3,6 @@ Namespace SyvonixStyleSheet
 
     Public Interface ITabStyle
         ReadOnly Property Id() As Integer
-        ReadOnly Property Name() As String
     End Interface
 
     Public NotInheritable Class TabStyleFactory
@@ -12,7 +11,7 @@ Namespace SyvonixStyleSheet
 
         ''' <summary>The AV_TabStyles row of the default database.</summary>
         Public Shared Function GetTabStyle(ByVal TabStyleId As Integer) As ITabStyle
-            Return SyvonixDAL.NamedRow.Read("AV_TabStyles", "TabStyleId", "Name", TabStyleId)
+            Return SyvonixDAL.TableRow.Read("AV_TabStyles", "TabStyleId", TabStyleId)
         End Function
     End Class
 
