@@ -364,7 +364,7 @@ Namespace Analysis.XTab
 
         ''' <summary>The AV_Settings row of the default database.</summary>
         Public Shared Function GetSettings(ByVal SettingsId As Integer) As IXTabSettings
-            Return SyvonixDAL.TableRow.Read("AV_Settings", "SettingsId", SettingsId)
+            Return SyvonixDAL.TableRow.Read("AV_Settings", "SettingsId", "SettingsId", SettingsId)
         End Function
     End Class
 

@@ -16,7 +16,7 @@ Namespace SyvonixChart
 
         ''' <summary>The AV_ChartTemplates row of the default database.</summary>
         Public Shared Function GetChartTemplate(ByVal ChartTemplateId As Integer) As IChartTemplate
-            Return SyvonixDAL.TableRow.Read("AV_ChartTemplates", "ChartTemplateId", ChartTemplateId)
+            Return SyvonixDAL.TableRow.Read("AV_ChartTemplates", "ChartTemplateId", "ChartTemplateId", ChartTemplateId)
         End Function
     End Class
 

@@ -236,30 +236,8 @@ Namespace SyvonixCommon
 
         ''' <summary>The AV_Language row of the default database, or Nothing when it has none.</summary>
         Public Shared Function GetLanguage(ByVal LanguageId As Integer) As ILanguage
-            Dim Reader As IDataReader = SyvonixDAL.QueryFactory.GetQuery().GetReader("SELECT LanguageId FROM AV_Language WHERE LanguageId=@p0", LanguageId)
-            If Reader Is Nothing Then Return Nothing
-            Try
-                If Reader.Read() Then Return New Language(CInt(Reader("LanguageId")))
-                Return Nothing
-            Finally
-                Reader.Close()
-            End Try
+            Return SyvonixDAL.TableRow.Read("AV_Language", "LanguageId", "LanguageId", LanguageId)
         End Function
-
-        Private Class Language
-            Implements ILanguage
-            Private ReadOnly m_Id As Integer
-
-            Public Sub New(ByVal Id As Integer)
-                m_Id = Id
-            End Sub
-
-            Public ReadOnly Property Id() As Integer Implements ILanguage.Id
-                Get
-                    Return m_Id
-                End Get
-            End Property
-        End Class
     End Class
 
     Public Enum eLicenceState

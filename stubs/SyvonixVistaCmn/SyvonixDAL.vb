@@ -368,23 +368,26 @@ Namespace SyvonixDAL
         End Sub
     End Class
 
-    ''' <summary>One row of a table, by its id, or Nothing when the default database lacks it.</summary>
+    ''' <summary>
+    ''' The id of the first row of a table whose field holds the value, or Nothing when the default
+    ''' database has none.
+    ''' </summary>
     Friend Class TableRow
-        Implements SyvonixStyleSheet.ITabStyle, SyvonixChart.IChartTemplate, Analysis.XTab.IXTabSettings
+        Implements SyvonixCommon.ILanguage, SyvonixExchange.IServer, SyvonixStyleSheet.ITabStyle, SyvonixChart.IChartTemplate, Analysis.XTab.IXTabSettings
         Private m_Id As Integer
 
-        Public Shared Function Read(ByVal TableName As String, ByVal IdField As String, ByVal Id As Integer) As TableRow
-            Dim Reader As IDataReader = QueryFactory.GetQuery().GetReader("SELECT [" & IdField & "] FROM [" & TableName & "] WHERE [" & IdField & "]=@p0", Id)
+        Public Shared Function Read(ByVal TableName As String, ByVal IdField As String, ByVal Field As String, ByVal Value As Object) As TableRow
+            Dim Reader As IDataReader = QueryFactory.GetQuery().GetReader("SELECT [" & IdField & "] FROM [" & TableName & "] WHERE [" & Field & "]=@p0", Value)
             If Reader Is Nothing Then Return Nothing
             Try
-                If Reader.Read() Then Return New TableRow With {.m_Id = Id}
+                If Reader.Read() Then Return New TableRow With {.m_Id = CInt(Reader(0))}
                 Return Nothing
             Finally
                 Reader.Close()
             End Try
         End Function
 
-        Public ReadOnly Property Id() As Integer Implements SyvonixStyleSheet.ITabStyle.Id, SyvonixChart.IChartTemplate.Id, Analysis.XTab.IXTabSettings.Id
+        Public ReadOnly Property Id() As Integer Implements SyvonixCommon.ILanguage.Id, SyvonixExchange.IServer.Id, SyvonixStyleSheet.ITabStyle.Id, SyvonixChart.IChartTemplate.Id, Analysis.XTab.IXTabSettings.Id
             Get
                 Return m_Id
             End Get

@@ -13,30 +13,8 @@ Namespace SyvonixExchange
 
         ''' <summary>The AV_Servers row named after this machine, or Nothing when there is none.</summary>
         Public Shared Function GetCurrentServer() As IServer
-            Dim Reader As IDataReader = SyvonixDAL.QueryFactory.GetQuery().GetReader("SELECT ServerId FROM AV_Servers WHERE ServerName=@p0", SyvonixCommon.MachineInfo.GetName)
-            If Reader Is Nothing Then Return Nothing
-            Try
-                If Reader.Read() Then Return New Server(CInt(Reader("ServerId")))
-                Return Nothing
-            Finally
-                Reader.Close()
-            End Try
+            Return SyvonixDAL.TableRow.Read("AV_Servers", "ServerId", "ServerName", SyvonixCommon.MachineInfo.GetName)
         End Function
-
-        Private Class Server
-            Implements IServer
-            Private ReadOnly m_Id As Integer
-
-            Public Sub New(ByVal Id As Integer)
-                m_Id = Id
-            End Sub
-
-            Public ReadOnly Property Id() As Integer Implements IServer.Id
-                Get
-                    Return m_Id
-                End Get
-            End Property
-        End Class
     End Class
 
     Public Interface IMailSender

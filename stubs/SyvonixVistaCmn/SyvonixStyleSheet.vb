@@ -11,7 +11,7 @@ Namespace SyvonixStyleSheet
 
         ''' <summary>The AV_TabStyles row of the default database.</summary>
         Public Shared Function GetTabStyle(ByVal TabStyleId As Integer) As ITabStyle
-            Return SyvonixDAL.TableRow.Read("AV_TabStyles", "TabStyleId", TabStyleId)
+            Return SyvonixDAL.TableRow.Read("AV_TabStyles", "TabStyleId", "TabStyleId", TabStyleId)
         End Function
     End Class
 
