@@ -42,4 +42,14 @@ Public Class LiveUpdateTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub WithoutTheSwitchNothingIsInstalledNorSent()
+        Using Site As New TestSite()
+            File.WriteAllText(Site.Root & "Install/betaSyvonixCtrl.zip", "not an archive")
+            Assert.Equal(0, Site.Run("/IgnoreErrors"))
+            Assert.Single(Directory.GetFiles(Site.Root & "Install"))
+            Assert.Empty(Directory.GetFiles(Site.Root & "Mail"))
+        End Using
+    End Sub
+
 End Class

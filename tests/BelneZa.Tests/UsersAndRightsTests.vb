@@ -3,28 +3,29 @@ Imports System.Reflection
 ''' <summary>The encryption of the users' details and the migration of the rights.</summary>
 Public Class UsersAndRightsTests
 
-    ''' <summary>Decrypts with the program's own key and cipher (Updater.csEncryptData).</summary>
-    Private Shared Function Decrypt(ByVal Value As String) As String
+    ''' <summary>Encrypts or decrypts with the program's own key and cipher (Updater.csEncryptData).</summary>
+    Private Shared Function Cipher(ByVal Method As String, ByVal Value As String) As String
         Dim Key As String = CStr(GetType(BelneZa.Updater).GetField("DATABASE_ENCRYPT_KEY", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing))
-        Dim Cipher As Type = GetType(BelneZa.Updater).GetNestedType("csEncryptData", BindingFlags.NonPublic)
-        Return CStr(Cipher.GetMethod("DecryptData").Invoke(Nothing, {Key, Value}))
+        Return CStr(GetType(BelneZa.Updater).GetNestedType("csEncryptData", BindingFlags.NonPublic).GetMethod(Method).Invoke(Nothing, {Key, Value}))
+    End Function
+
+    Private Shared Function Decrypt(ByVal Value As String) As String
+        Return Cipher("DecryptData", Value)
     End Function
 
     <Fact>
     Public Sub PlainUsersAreEncryptedAndEncryptedOnesLeft()
         Using Site As New TestSite()
-            Const USER_SQL As String = "INSERT INTO AV_Users (UserId, UserName, UserLogin, UserPassword, UserEmail, LanguageId, isDeleted) VALUES "
-            Site.Execute("SyvonixVista.mdb", USER_SQL & "(3, 'Carol', 'carol', 'c+3', 'carol@example.com', -1, 0)")
-            Assert.Equal(0, Site.Run("/IgnoreErrors"))
-            Dim Carol As List(Of String) = Site.Rows("SyvonixVista.mdb", "SELECT * FROM AV_Users WHERE UserId=3")
-
-            Site.Execute("SyvonixVista.mdb", USER_SQL & "(1, 'Alice', 'alice', 'secret', 'alice@example.com', 2057, 0), (2, 'Bob', 'bob', 'p''w', 'bob@example.com', 2057, 0), (4, 'Dave', 'dave', 'pw', NULL, 2057, 0)")
+            Site.Execute("SyvonixVista.mdb", "INSERT INTO AV_Users (UserId, UserName, UserLogin, UserPassword, UserEmail, LanguageId, isDeleted) VALUES
+                (1, 'Alice', 'alice', 'secret', 'alice@example.com', 2057, 0), (2, 'Bob', 'bob', 'p''w', 'bob@example.com', 2057, 0), (4, 'Dave', 'dave', 'pw', NULL, 2057, 0),
+                (3, @p0, @p1, @p2, @p3, -1, 0)", Cipher("EncryptData", "Carol"), Cipher("EncryptData", "carol"), Cipher("EncryptData", "c+3"), Cipher("EncryptData", "carol@example.com"))
+            Dim Carol As List(Of String) = Site.Rows("SyvonixVista.mdb", "SELECT UserName, UserLogin, UserPassword, UserEmail FROM AV_Users WHERE UserId=3")
             Assert.Equal(0, Site.Run("/IgnoreErrors"))
             Dim Users As List(Of String) = Site.Rows("SyvonixVista.mdb", "SELECT UserName, UserLogin, UserPassword, UserEmail FROM AV_Users ORDER BY UserId")
             Assert.Equal({"Alice|alice|secret|alice@example.com", "Bob|bob|p'w|bob@example.com", "Carol|carol|c+3|carol@example.com", "Dave|dave|pw|"},
                          Users.Select(Function(Row) String.Join("|", Row.Split("|"c).Select(AddressOf Decrypt))))
             Assert.DoesNotContain("alice@example.com", Users(0))
-            Assert.Equal(Carol, Site.Rows("SyvonixVista.mdb", "SELECT * FROM AV_Users WHERE UserId=3"))
+            Assert.Equal(Carol, Site.Rows("SyvonixVista.mdb", "SELECT UserName, UserLogin, UserPassword, UserEmail FROM AV_Users WHERE UserId=3"))
             Assert.Contains("Re-encrypt the information of user 'Alice (1)'", TestSite.Log)
             Assert.Contains("Re-encrypt the information of user 'Bob (2)'", TestSite.Log)
             Assert.DoesNotContain("Carol", TestSite.Log)
