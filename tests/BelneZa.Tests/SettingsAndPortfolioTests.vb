@@ -15,9 +15,7 @@ Public Class SettingsAndPortfolioTests
         Using Site As New TestSite()
             Site.Execute(MAIN, "INSERT INTO AV_Settings (SettingsId, Caption, CalculationsDefinition) VALUES (1, 'One', @p0), (2, 'Two', @p0), (3, 'Three', '<Other />');
                 INSERT INTO AV_Translation VALUES ('calcCount', 'Count', 10, -1, 1)", "<CALCS><CALC t=""0"" cap=""Count"" /><CALC t=""1"" cap=""Mean"" /></CALCS>")
-            For Each Column As String In Site.Columns(MAIN, "AV_Settings")
-                Site.Execute(MAIN, "UPDATE AV_Settings SET [" & Column & "]=1 WHERE [" & Column & "] IS NULL")
-            Next
+            Site.FillNulls("AV_Settings", 1)
             Site.Execute(MAIN, "UPDATE AV_Settings SET TotalRowsCaption=NULL, HeaderHeight=12.5 WHERE SettingsId=1; UPDATE AV_Settings SET RowSupprInferiorValue='12abc', Exports=@p0 WHERE SettingsId=2", EXPORTS)
             Assert.Equal(0, Site.Run("/IgnoreErrors"))
 

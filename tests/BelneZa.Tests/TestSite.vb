@@ -84,6 +84,13 @@ Public Class TestSite
         Return Rows(Database, "SELECT name FROM pragma_table_info('" & Table & "')")
     End Function
 
+    ''' <summary>Sets every empty column of the main database's table to the value.</summary>
+    Public Sub FillNulls(ByVal Table As String, ByVal Value As Integer)
+        For Each Column As String In Columns("SyvonixVista.mdb", Table)
+            Execute("SyvonixVista.mdb", "UPDATE " & Table & " SET [" & Column & "]=@p0 WHERE [" & Column & "] IS NULL", Value)
+        Next
+    End Sub
+
     ''' <summary>Runs the program as its users start it.</summary>
     Public Function Run(ByVal ParamArray Arguments() As String) As Integer
         Return BelneZa.Program.Main(Arguments)

@@ -36,11 +36,8 @@ Public Class UsersAndRightsTests
     Public Sub RightsAreMigratedToTheirStructureOnce()
         Using Site As New TestSite()
             Site.Execute("SyvonixVista.mdb", "ALTER TABLE AV_Rights ADD COLUMN isShowProfileColumns YESNO; INSERT INTO AV_Rights (RightId, RightName) VALUES (1, 'Administrator'), (2, 'Analyst'); INSERT INTO AV_Right_Options (RightId) VALUES (1), (2)")
-            For Each Table As String In {"AV_Rights", "AV_Right_Options"}
-                For Each Column As String In Site.Columns("SyvonixVista.mdb", Table)
-                    Site.Execute("SyvonixVista.mdb", "UPDATE " & Table & " SET [" & Column & "]=-1 WHERE [" & Column & "] IS NULL")
-                Next
-            Next
+            Site.FillNulls("AV_Rights", -1)
+            Site.FillNulls("AV_Right_Options", -1)
             Site.Execute("SyvonixVista.mdb", "UPDATE AV_Rights SET isShowProfileColumns=0, MaxFolderCount=7, FolderSaveLevel=2 WHERE RightId=2")
             Assert.Equal(0, Site.Run("/IgnoreErrors"))
 
