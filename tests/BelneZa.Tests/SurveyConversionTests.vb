@@ -21,7 +21,7 @@ Public Class SurveyConversionTests
             Assert.Equal({"<Questions><Question Key=""Q1"" IsClosed=""True"" /><Question Key=""Age"" IsClosed=""False"" /></Questions>|53",
                           "<Questions><Question Key=""Q9"" IsClosed=""True"" /></Questions>|53", "<PROFILE><Q k=""Q9"" /></PROFILE>|52"},
                          Site.Rows(MAIN, "SELECT SurveyProfileDefinition, Version FROM AV_Survey_Profiles ORDER BY SurveyProfileId"))
-            Dim Lines() As String = File.ReadAllLines(Path.Combine(SyvonixCommon.AppContext.ApplicationPath, "BelneZaERROR.log"))
+            Dim Lines() As String = TestSite.ErrorLogLines
             Dim i As Integer = Array.FindIndex(Lines, Function(Line) Line.StartsWith("ERROR: Cannot update the questions"))
             Assert.Contains("Updating profile 'P3[3]'", Lines(i - 1))
             Assert.Contains("'Q9' does not exist in the survey 1", Lines(i + 1))

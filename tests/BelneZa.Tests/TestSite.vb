@@ -40,7 +40,7 @@ Public Class TestSite
         Settings.Save()
     End Sub
 
-    Public Function Connection(ByVal Database As String) As String
+    Private Function Connection(ByVal Database As String) As String
         Return "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & Root & "Data/" & Database
     End Function
 
@@ -105,6 +105,12 @@ Public Class TestSite
     Public Shared ReadOnly Property ErrorLog() As String
         Get
             Return File.ReadAllText(Path.Combine(AppContext.ApplicationPath, "BelneZaERROR.log"))
+        End Get
+    End Property
+
+    Public Shared ReadOnly Property ErrorLogLines() As String()
+        Get
+            Return File.ReadAllLines(Path.Combine(AppContext.ApplicationPath, "BelneZaERROR.log"))
         End Get
     End Property
 

@@ -97,7 +97,7 @@ Public Class UpgradeTests
             File.WriteAllText(Site.Root & "Surveys/Held.qes", "")
             Directory.CreateDirectory(Site.Root & "Surveys/Held.dat")
             Assert.Equal(0, Site.Run("/IgnoreErrors"))
-            Dim Lines() As String = File.ReadAllLines(Path.Combine(AppContext.ApplicationPath, "BelneZaERROR.log"))
+            Dim Lines() As String = TestSite.ErrorLogLines
             Dim i As Integer = Array.FindIndex(Lines, Function(Line) Line.StartsWith("ERROR: The survey 'Lacked[2]'"))
             Assert.True(i > 0)
             Assert.Contains(BelneZa.Updater.PREFIX_ITEM_MESSAGE, Lines(i - 1))
