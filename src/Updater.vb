@@ -673,7 +673,7 @@ Partial Public Class Updater
         AddInArray(cValues, "UserEmail=''")
 
         AddInArray(cFields, "UserLogin " & GetFieldsType(eFieldsType.eText, 255))
-        AddInArray(cValues, "UserName=''")
+        AddInArray(cValues, "UserLogin=''")
 
         AddInArray(cFields, "UserPassword " & GetFieldsType(eFieldsType.eText, 255))
         AddInArray(cValues, "UserPassword=''")

@@ -15,6 +15,7 @@ Public Class UpgradeTests
     <Fact>
     Public Sub UpgradeRunsEveryStep()
         Using Site As New TestSite()
+            Site.Execute("SyvonixVistaReport.mdb", "CREATE TABLE AV_Users (UserId LONG, UserName TEXT(150)); INSERT INTO AV_Users VALUES (10, 'Ann')")
             Dim Server As Process = Site.StartServer()
             Assert.Equal(0, Site.Run())
             Assert.True(Server.WaitForExit(5000))
@@ -29,6 +30,7 @@ Public Class UpgradeTests
             Assert.Contains("PlugInId", Site.Columns("SyvonixVista.mdb", "AV_PlugIns"))
             Assert.Contains("PlugInId", Site.Columns("SyvonixVistaReport.mdb", "Events"))
             Assert.Contains("LatestSubPopMode", Site.Columns("SyvonixVistaReport.mdb", "AV_Users"))
+            Assert.Equal({"10|Ann|"}, Site.Rows("SyvonixVistaReport.mdb", "SELECT UserId, UserName, UserLogin FROM AV_Users"))
 
             Dim FileVersion As String = FileVersionInfo.GetVersionInfo(Path.Combine(AppContext.ApplicationPath, "SyvonixVistaCmn.dll")).FileVersion
             Assert.Equal({FileVersion}, Site.Rows("SyvonixVista.mdb", "SELECT Version FROM AV_DatabaseVersion"))
