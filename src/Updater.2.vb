@@ -320,7 +320,7 @@ Partial Public Class Updater
         Me.AddInArray(AlterSQLColumns, "DecimalSymbol " & Me.GetFieldsType(eFieldsType.eText, -1))
         Me.AddInArray(UpdateSQLColumns, "DecimalSymbol='.'")
         Me.AddInArray(AlterSQLColumns, "ThousandsSeparator " & Me.GetFieldsType(eFieldsType.eText, -1))
-        Me.AddInArray(UpdateSQLColumns, "ThousandsSeparator=#,#")
+        Me.AddInArray(UpdateSQLColumns, "ThousandsSeparator=','")
 
         Me.AddTable(MyReportQuery, "AV_Language", AlterSQLColumns)
         Me.AddFields(MyReportQuery, "AV_Language", AlterSQLColumns, UpdateSQLColumns)

@@ -180,20 +180,18 @@ Partial Public Class Updater
             Dim transformerFactory As ICalculationTransformer = CalculationTransformerFactory.GetTransformer(CalculationTransformerFactory.eCalculationTransformerVersion.Version52)
             calculations = transformerFactory.GetCollection(doc.DocumentElement)
 
-            ' When no calculations are returned, the row gets no update and keeps its old
-            ' Version. Its obsolete columns are still dropped below, like every other row's.
-            If Not IsNothing(calculations) Then
-                ' Version is set to 53, and the check at the top of the loop treats that as
-                ' already upgraded. Both XML strings are passed through FormatString because
-                ' they are embedded between single quotes.
-                trans.Add("UPDATE AV_Settings SET " _
-                    & "MergeOptionsDefinition='" & FormatString(mergeOptions.ToXml()) _
-                        & "'" & "," _
-                    & "CalculationsDefinition" & "='" & FormatString(calculations.ToXml()) _
-                        & "'" & "," _
-                    & "Version" & "=" & 53 _
-                    & " WHERE " & "SettingsId" & "=" & reader.Item("SettingsId"))
-            End If
+            ' When no calculations are returned, the row keeps its CalculationsDefinition, but its
+            ' merge options are still saved, as its obsolete columns are dropped below like every
+            ' other row's. Version is set to 53, and the check at the top of the loop treats that
+            ' as already upgraded. Both XML strings are passed through FormatString because they
+            ' are embedded between single quotes.
+            trans.Add("UPDATE AV_Settings SET " _
+                & "MergeOptionsDefinition='" & FormatString(mergeOptions.ToXml()) _
+                    & "'" & "," _
+                & If(IsNothing(calculations), "", "CalculationsDefinition" & "='" & FormatString(calculations.ToXml()) _
+                    & "'" & ",") _
+                & "Version" & "=" & 53 _
+                & " WHERE " & "SettingsId" & "=" & reader.Item("SettingsId"))
         Loop
         reader.Close()
 

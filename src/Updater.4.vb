@@ -169,6 +169,9 @@ Partial Public Class Updater
 				' The language also exists in the new database: keys it already has are updated,
 				' and the rest are inserted from that language's own rows.
 				Dim htINT As SyvonixCommon.HashList = Me.GetTranslations(Lg.Id)
+				If IsNothing(htINT) = True Then
+					Return False
+				End If
 				Dim j As Integer = 0
 				Dim tiTranslationItem As TranslationItem
 				For j = 0 To htINT.Count - 1
@@ -360,9 +363,10 @@ Partial Public Class Updater
 		End If
 
 		' The reader over the new database is opened before this delete. If it cannot be read, the
-		' local table is left untouched.
+		' local table is left untouched. The delete and the inserts run as one transaction.
+		Dim Transaction As New SyvonixDAL.QueryTransaction()
 		strSqlQuery = "DELETE FROM AV_ScriptKeyWords"
-		Me.MyQuery.Execute(strSqlQuery)
+		Transaction.Add(strSqlQuery)
 
 		Do While rsReader.Read()
 			' KeyWordId is copied explicitly, so ids match the new database. Rows are read in
@@ -374,11 +378,17 @@ Partial Public Class Updater
 				SyvonixDAL.Query.FormatString(CStr(rsReader("ToolTipTranslationKey") & "")) & "'," & _
 				rsReader("KeyWordType") & "," & _
 				rsReader("KeyWordVersion") & ")"
-			' The result of each Execute is not checked. The method returns True once the reader
-			' is exhausted.
-			Me.MyQuery.Execute(strSqlQuery)
+			Transaction.Add(strSqlQuery)
 		Loop
 		rsReader.Close()
+
+		' A failed statement leaves the local keywords as they were.
+		If Not Me.MyQuery.Execute(Transaction) Then
+			Me.m_strErrorMessage = "Cannot update the records of AV_ScriptKeyWords." & vbNewLine & _
+						"Source: SyvonixVista.csDatabase.UpdateScriptKeyWords()"
+			Me.Trace(m_strErrorMessage)
+			Return False
+		End If
 
 		Me.Trace("Keywords updated!")
 		Return True
@@ -397,9 +407,10 @@ Partial Public Class Updater
 		End If
 
 		' Every calculation row is replaced by the new database's rows, so local changes to
-		' AV_Calculations are lost.
+		' AV_Calculations are lost. The delete and the inserts run as one transaction.
+		Dim Transaction As New SyvonixDAL.QueryTransaction()
 		strSqlQuery = "DELETE FROM AV_Calculations"
-		Me.MyQuery.Execute(strSqlQuery)
+		Transaction.Add(strSqlQuery)
 
 		Do While rsReader.Read()
 			strSqlQuery = "Insert into AV_Calculations (CalculationId,[Description],[Type],TotalInRow,TotalInCol,TranslationKey,[Order],isChecked,isNotMainCalc) values (" & rsReader("CalculationId") & _
@@ -411,9 +422,16 @@ Partial Public Class Updater
 				rsReader("Order") & "," & _
 				SyvonixDAL.Query.FormatBoolean(rsReader("isChecked")) & "," & _
 				SyvonixDAL.Query.FormatBoolean(rsReader("isNotMainCalc")) & ")"
-			Me.MyQuery.Execute(strSqlQuery)
+			Transaction.Add(strSqlQuery)
 		Loop
 		rsReader.Close()
+
+		If Not Me.MyQuery.Execute(Transaction) Then
+			Me.m_strErrorMessage = "Cannot update the records of AV_Calculations." & vbNewLine & _
+						"Source: SyvonixVista.csDatabase.UpdateCalculations()"
+			Me.Trace(m_strErrorMessage)
+			Return False
+		End If
 
 		Me.Trace("Calculations updated!")
 		Return True
@@ -431,8 +449,9 @@ Partial Public Class Updater
 			Return False
 		End If
 
+		Dim Transaction As New SyvonixDAL.QueryTransaction()
 		strSqlQuery = "DELETE FROM AV_Menus"
-		Me.MyQuery.Execute(strSqlQuery)
+		Transaction.Add(strSqlQuery)
 
 		Do While rsReader.Read()
 			' No menu id column is written; rows are inserted in MenuOrder order.
@@ -453,9 +472,16 @@ Partial Public Class Updater
 				SyvonixDAL.Query.FormatBoolean(rsReader("isAdminOnly")) & "," & _
 				SyvonixDAL.Query.FormatBoolean(rsReader("AsPlugIn")) & "," & _
 				SyvonixDAL.Query.FormatBoolean(rsReader("AddSeparatorAfter")) & ")"
-			Me.MyQuery.Execute(strSqlQuery)
+			Transaction.Add(strSqlQuery)
 		Loop
 		rsReader.Close()
+
+		If Not Me.MyQuery.Execute(Transaction) Then
+			Me.m_strErrorMessage = "Cannot update the records of AV_Menus." & vbNewLine & _
+						"Source: SyvonixVista.csDatabase.UpdateMenus()"
+			Me.Trace(m_strErrorMessage)
+			Return False
+		End If
 
 		Me.Trace("Menus updated!")
 		Return True

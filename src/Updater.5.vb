@@ -35,9 +35,11 @@ Partial Public Class Updater
         End If
 
         ' The target table is emptied only after the reference reader has opened. A failure to
-        ' read therefore leaves the existing parameters untouched.
+        ' read therefore leaves the existing parameters untouched. The delete and the inserts run
+        ' as one transaction.
+        Dim Transaction As New SyvonixDAL.QueryTransaction()
         strQuery = "DELETE FROM AV_Parameters"
-        MyQuery.Execute(strQuery)
+        Transaction.Add(strQuery)
 
         While dr.Read()
             ' Appending "" turns a null column into an empty string before escaping.
@@ -49,9 +51,16 @@ Partial Public Class Updater
                                         "," & "'" & SyvonixDAL.Query.FormatString(dr("TranslationKey") & "") & "'" & _
                                         ",'" & SyvonixDAL.Query.FormatString(dr("ParameterName") & "") & "'" & _
                                         ",'" & SyvonixDAL.Query.FormatString(dr("ParameterValue") & "") & "')"
-            MyQuery.Execute(strQuery)
+            Transaction.Add(strQuery)
         End While
         dr.Close()
+
+        If Not MyQuery.Execute(Transaction) Then
+            m_strErrorMessage = "Cannot update the records of AV_Parameters." & ControlChars.CrLf & _
+                        "Source: SyvonixVista.csDatabase.UpdateParameters()"
+            Trace(m_strErrorMessage)
+            Return False
+        End If
 
         Trace("Parameters updated!")
         Return True
@@ -142,6 +151,7 @@ Partial Public Class Updater
                 End If
             End If
         End While
+        dr.Close()
 
         Trace("Rights updated!")
         Return True
@@ -158,6 +168,7 @@ Partial Public Class Updater
                                  "FROM AV_Rights INNER JOIN AV_Right_Options ON AV_Rights.RightId = AV_Right_Options.RightId;"
         Dim dr As IDataReader = MyQuery.GetReader(strQuery)
 
+        Dim bSaved As Boolean = True
         ' When the reader cannot be opened, no right is migrated, but the field and table
         ' drops below still run.
         If Not IsNothing(dr) Then
@@ -273,15 +284,20 @@ Partial Public Class Updater
                         .MaxUnits = CInt(dr.Item("MaxTasksCount"))
                     End With
 
-                    ' The result of Save is not checked here. Only the trace line below
-                    ' records the row.
-                    oRight.Save()
-                    Trace("Update right '" & oRight.Name & "'with the newest structure")
+                    If oRight.Save() Then
+                        Trace("Update right '" & oRight.Name & "'with the newest structure")
+                    Else
+                        bSaved = False
+                        Trace(PREFIX_ERROR_MESSAGE & "Cannot update the right '" & oRight.Name & "'(" & oRight.Id & ")")
+                    End If
                 End While
                 .Close()
             End With
 
         End If
+
+        ' A right that could not be saved still needs the old columns, so nothing is dropped.
+        If Not bSaved Then Return False
 
         Dim fields() As String = Nothing
         AddInArray(fields, "isAdminRight")
@@ -328,7 +344,7 @@ Partial Public Class Updater
         DropFields("AV_Rights", fields)
         DropTable("AV_Right_Options")
 
-        ' There is no Return statement, so the function always returns False. UpdateRights
+        ' Nothing is returned here either, so the function always returns False. UpdateRights
         ' does not look at the result.
         Trace("Rights updated (5.1 to 5.2)!")
 

@@ -159,10 +159,17 @@ Partial Public Class Updater
         ' Set the portfolio item object 
         Dim PortfolioItem As Analysis.UserData.IPortfolioItem
         PortfolioItem = Analysis.UserData.PortfolioFactory.GetPortfolioItem(DbObjectComposite)
+        Dim xmlResult As String = String.Empty
+        If Not IsNothing(PortfolioItem) Then xmlResult = PortfolioItem.ToXml()
+        ' An item that cannot be converted keeps its definition and its version.
+        If xmlResult = String.Empty Then
+            Me.Trace(PREFIX_ERROR_MESSAGE & "Cannot transform the definition of portfolio to xml format")
+            Return String.Empty
+        End If
 
         ' Build the SQL update query 
         Dim UpdateQuery As String
-        UpdateQuery = "UPDATE AV_FolderContent SET FolderContentDefinition='" & SyvonixDAL.Query.FormatString(PortfolioItem.ToXml()) & "'" & "," & "Version" & "=" & 210 & " WHERE " & "FolderContentId" & "=" & MyReader("FolderContentId")
+        UpdateQuery = "UPDATE AV_FolderContent SET FolderContentDefinition='" & SyvonixDAL.Query.FormatString(xmlResult) & "'" & "," & "Version" & "=" & 210 & " WHERE " & "FolderContentId" & "=" & MyReader("FolderContentId")
 
         Return UpdateQuery
     End Function
@@ -196,11 +203,11 @@ Partial Public Class Updater
                 Dim QuestionCollection As SyvonixSurvey.IQuestionCollection
                 Dim ProfileXmlDocument As New Xml.XmlDocument
                 Dim xmlResult As String
-                ProfileXmlDocument.LoadXml(Reader("SurveyProfileDefinition"))
                 Dim TransformerQn As SyvonixSurvey.IQuestionTransformer
                 TransformerQn = SyvonixSurvey.QuestionTransformerFactory.GetTransformer(SyvonixSurvey.QuestionTransformerFactory.eQuestionTransformerVersion.QUES_TRANS_52)
                 QuestionCollection = Nothing
                 Try
+                    ProfileXmlDocument.LoadXml(Reader("SurveyProfileDefinition"))
                     QuestionCollection = TransformerQn.GetCollection(ProfileXmlDocument.DocumentElement)
                 Catch ex As Exception
                     Me.Trace(PREFIX_ERROR_MESSAGE & "Cannot update the questions" & vbCrLf & ex.Message)

@@ -425,15 +425,15 @@ Partial Public Class Updater
             End If
 
             'add Datas length in string
-            Data = String.Format("{0,5:00000}" & Data, Data.Length)
+            Data = String.Format("{0,5:00000}", Data.Length) & Data
 
             'reserve space for encoded members
-            ReDim bytClear(Data.Length - 1)
+            ReDim bytClear(System.Text.Encoding.UTF8.GetByteCount(Data) - 1)
 
-            Dim objEncoding As System.Text.ASCIIEncoding
+            Dim objEncoding As System.Text.UTF8Encoding
 
-            'create the encoding capability with ASCII
-            objEncoding = New System.Text.ASCIIEncoding
+            'create the encoding capability with UTF-8, which gives ASCII text the same bytes
+            objEncoding = New System.Text.UTF8Encoding
 
             ' Load the data into the buffer
             objEncoding.GetBytes(Data, 0, Data.Length, bytClear, 0)
@@ -531,10 +531,10 @@ Partial Public Class Updater
                     lngBytesProcessed = lngBytesToProcess + lngBytesProcessed
 
                 End While
-                Dim objEncoding As System.Text.ASCIIEncoding
+                Dim objEncoding As System.Text.UTF8Encoding
 
-                'create the encoding capability with ASCII
-                objEncoding = New System.Text.ASCIIEncoding
+                'create the encoding capability with UTF-8
+                objEncoding = New System.Text.UTF8Encoding
                 strTemp = objEncoding.GetString(objCryptStream.GetBuffer(), 0, CInt(objCryptStream.Length))
 
                 lngLen = CInt(strTemp.Substring(0, 5))

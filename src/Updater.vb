@@ -231,7 +231,7 @@ Partial Public Class Updater
         AppSettings.Save()
         MakeASurveysReport()
         ' The steps below run whatever Update returned: the site is unlocked and, for a live
-        ' update, the notice is still sent.
+        ' update, the manager service is restarted; the notice is sent only on success.
         bResult = Me.Update()
         If Not IsNothing(oProcess) Then
             Me.Trace("Close the SyvonixVistaServer application")
@@ -258,7 +258,7 @@ Partial Public Class Updater
             oMailObject.From = authorMail
             oMailObject.Sender = authorMail
             oMailObject.ReplyTo = authorMail
-            oSendEmail.Send(oMailObject)
+            If bResult Then oSendEmail.Send(oMailObject)
         End If
 
 
@@ -566,6 +566,10 @@ Partial Public Class Updater
         ' Only categories whose Type is not 1 are checked.
         sQuery = "SELECT AV_Surveys.SurveyId, AV_Surveys.Name, AV_Survey_Categories.CategoryId, AV_Survey_Categories.Path, AV_Survey_Categories.Type FROM AV_Surveys INNER JOIN AV_Survey_Categories ON AV_Surveys.SurveyId = AV_Survey_Categories.SurveyId WHERE AV_Survey_Categories.Type<>1"
         oReader = MyQuery.GetReader(sQuery)
+        If IsNothing(oReader) Then
+            Me.Trace(PREFIX_ERROR_MESSAGE & "Cannot read the surveys")
+            Return
+        End If
         While oReader.Read()
             If Not IO.File.Exists(CStr(oReader.Item("Path"))) Then
                 Me.Trace(PREFIX_ERROR_MESSAGE & String.Format("The survey '{0}[{1}]' (category {2}, path {3}) cannot be found!", oReader.Item("Name"), oReader.Item("SurveyId"), oReader.Item("CategoryId"), oReader.Item("Path")))
@@ -723,11 +727,13 @@ Partial Public Class Updater
         cFields = Nothing
         cValues = Nothing
 
-        ' LanguageId has no type because it is only passed to DropFields.
+        ' LanguageId has no type because it is only passed to DropFields; the list is cleared
+        ' before the report table's fields are added.
         AddInArray(cFields, "LanguageId") ' Suppress this field from the structure of the table
 
         'Drop the fields if they exist
         DropFields("AV_Groups", cFields)
+        cFields = Nothing
 
         AddInArray(cFields, "GroupId " & GetFieldsType(eFieldsType.eLong))
         AddInArray(cValues, "GroupId=0")

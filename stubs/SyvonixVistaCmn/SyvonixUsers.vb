@@ -60,7 +60,7 @@ Namespace SyvonixUsers
 
         ''' <summary>The value after its length in five digits, encrypted, in Base64 with "+" as "#~#".</summary>
         Private Shared Function Encrypt(ByVal Value As String) As String
-            Dim Clear() As Byte = Text.Encoding.ASCII.GetBytes(Value.Length.ToString("00000") & Value)
+            Dim Clear() As Byte = Text.Encoding.UTF8.GetBytes(Value.Length.ToString("00000") & Value)
             Using Cipher As DESCryptoServiceProvider = CreateCipher()
                 Return Convert.ToBase64String(Cipher.CreateEncryptor().TransformFinalBlock(Clear, 0, Clear.Length)).Replace("+", "#~#")
             End Using
@@ -71,7 +71,7 @@ Namespace SyvonixUsers
             Try
                 Dim Data() As Byte = Convert.FromBase64String(Value.Replace("#~#", "+"))
                 Using Cipher As DESCryptoServiceProvider = CreateCipher()
-                    Dim Clear As String = Text.Encoding.ASCII.GetString(Cipher.CreateDecryptor().TransformFinalBlock(Data, 0, Data.Length))
+                    Dim Clear As String = Text.Encoding.UTF8.GetString(Cipher.CreateDecryptor().TransformFinalBlock(Data, 0, Data.Length))
                     Return Clear.Substring(5, CInt(Clear.Substring(0, 5)))
                 End Using
             Catch

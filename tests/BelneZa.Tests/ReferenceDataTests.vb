@@ -37,6 +37,23 @@ Public Class ReferenceDataTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ReferenceRowThatCannotBeWrittenKeepsTheLocalRows()
+        Using Site As New TestSite()
+            Site.Execute(MAIN, "INSERT INTO AV_Calculations (CalculationId) VALUES (99); INSERT INTO AV_Menus (MenuOrder) VALUES (99); INSERT INTO AV_ScriptKeyWords (KeyWordId) VALUES (99);
+                CREATE TABLE AV_Parameters (ParameterId LONG, Description MEMO, Type LONG, TranslationKey TEXT(50), ParameterName TEXT(50), ParameterValue TEXT(50)); INSERT INTO AV_Parameters (ParameterId) VALUES (99)")
+            Site.Execute(NEW_DB, "INSERT INTO AV_Calculations VALUES (1, 'Count', NULL, 1, 0, 'lblCount', 1, -1, 0);
+                INSERT INTO AV_Menus (MenuOrder, ParentId, MenuType) VALUES (NULL, 0, 1);
+                INSERT INTO AV_ScriptKeyWords VALUES (5, 2057, 'if', 'if', 'tipIf', NULL, 2);
+                INSERT INTO AV_Parameters VALUES (8, 'Max', NULL, 'lblMax', 'MaxRows', '100')")
+            Assert.Equal(0, Site.Run("/IgnoreErrors"))
+            For Each Table As String In {"AV_Calculations", "AV_Menus", "AV_ScriptKeyWords", "AV_Parameters"}
+                Assert.Contains("Cannot update the records of " & Table & ".", TestSite.Log)
+                Assert.Equal({"99"}, Site.Rows(MAIN, "SELECT * FROM " & Table).Select(Function(Row) Row.Split("|"c)(0)))
+            Next
+        End Using
+    End Sub
+
     Private Shared Sub AddTranslations(ByVal Site As TestSite)
         Site.Execute(MAIN, "DELETE FROM AV_Language; INSERT INTO AV_Language (LanguageId) VALUES (1036), (1031);
             ALTER TABLE AV_Translation ADD COLUMN IsCustomized YESNO;

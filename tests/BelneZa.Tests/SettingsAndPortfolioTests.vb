@@ -21,7 +21,7 @@ Public Class SettingsAndPortfolioTests
 
             Const QUERY As String = "SELECT MergeOptionsDefinition, CalculationsDefinition, Version FROM AV_Settings ORDER BY SettingsId"
             Dim Settings As List(Of String) = Site.Rows(MAIN, QUERY)
-            Dim One() As String = Settings(0).Split("|"c), Two() As String = Settings(1).Split("|"c)
+            Dim One() As String = Settings(0).Split("|"c), Two() As String = Settings(1).Split("|"c), Three() As String = Settings(2).Split("|"c)
             Assert.Equal("", Attribute(One(0), "/MergeOptions/Totals/Row/@Caption"))
             Assert.Equal("12", Attribute(One(0), "/MergeOptions/Headers/Headers/@Height"))
             Assert.Equal("True", Attribute(One(0), "/MergeOptions/Captions/@SuperposeResponses"))
@@ -30,7 +30,8 @@ Public Class SettingsAndPortfolioTests
             Assert.Equal("Left", Attribute(Two(0), "/MergeOptions/Export/SummaryHeader/@Left"))
             Assert.Equal("True", Attribute(Two(0), "/MergeOptions/Export/@IsSummaryPage"))
             Assert.Equal("<Calculations><Calculation Type=""0"" Caption=""calcCount"" /><Calculation Type=""1"" Caption=""Mean"" /></Calculations>|53", One(1) & "|" & One(2))
-            Assert.Equal("|<Other />|52", Settings(2))
+            Assert.Equal("True", Attribute(Three(0), "/MergeOptions/Captions/@SuperposeResponses"))
+            Assert.Equal("<Other />|53", Three(1) & "|" & Three(2))
 
             Assert.Equal(0, Site.Run("/IgnoreErrors"))
             Assert.Equal(Settings, Site.Rows(MAIN, QUERY))

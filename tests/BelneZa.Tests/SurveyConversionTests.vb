@@ -47,14 +47,14 @@ Public Class SurveyConversionTests
                 INSERT INTO AV_FolderContent (FolderContentId, FolderId, FolderContentTitle, FolderContentDefinition, SurveyId, UserId, Version) VALUES
                 (1, 1, 'R52', '<RESULT st=""1"" title=""Sales"" setId=""2"" chartId=""3"" lswu=""1;0;2;-1""><QnX><QS><Q k=""Q1"" /></QS></QnX><QnY><QS><Q k=""Age"" /></QS></QnY><QnZ><QS /></QnZ></RESULT>', 1, 1, 52),
                 (2, 1, 'R53', '<XTAB title=""Old"" st=""1""><ROW><Questions><Question Key=""Q1"" IsClosed=""True"" /></Questions></ROW></XTAB>', 1, 1, 53),
-                (3, 1, 'Other', '<OTHER />', 1, 1, 52), (4, 1, 'Missing', '<RESULT title=""M""><QnX><QS><Q k=""Nope"" /></QS></QnX></RESULT>', 1, 1, 52)")
+                (3, 1, 'Other', '<OTHER />', 1, 1, 52), (4, 1, 'Missing', '<RESULT title=""M""><QnX><QS><Q k=""Nope"" /></QS></QnX></RESULT>', 1, 1, 52), (5, 1, 'Bad', '<XTAB st=""x"" />', 1, 1, 53)")
             Assert.Equal(0, Site.Run("/IgnoreErrors"))
             Assert.Equal({"<PortfolioItem Id=""1"" Title=""R52""><XTab Title=""Sales"" TabStyleId=""1"" ChartTemplateId=""3""><Properties Level=""1"" SubPopulation=""0"" Weighting=""2"" Universe=""-1"" />" &
                               "<QuestionsInRow><Questions><Question Key=""Q1"" IsClosed=""True"" /></Questions></QuestionsInRow><QuestionsInColumn><Questions><Question Key=""Age"" IsClosed=""False"" /></Questions></QuestionsInColumn>" &
                               "<QuestionsInEdge><Questions /></QuestionsInEdge></XTab></PortfolioItem>|210",
                           "<PortfolioItem Id=""2"" Title=""R53""><XTab Title=""Old"" TabStyleId=""1""><Properties Level=""0"" SubPopulation=""0"" Weighting=""0"" Universe=""0"" />" &
                               "<QuestionsInRow><Questions><Question Key=""Q1"" IsClosed=""True"" /></Questions></QuestionsInRow><QuestionsInColumn /><QuestionsInEdge /></XTab></PortfolioItem>|210",
-                          "<OTHER />|52", "<RESULT title=""M""><QnX><QS><Q k=""Nope"" /></QS></QnX></RESULT>|52"},
+                          "<OTHER />|52", "<RESULT title=""M""><QnX><QS><Q k=""Nope"" /></QS></QnX></RESULT>|52", "<XTAB st=""x"" />|53"},
                          Site.Rows(MAIN, "SELECT FolderContentDefinition, Version FROM AV_FolderContent ORDER BY FolderContentId"))
         End Using
     End Sub

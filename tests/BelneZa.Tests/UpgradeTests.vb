@@ -15,7 +15,8 @@ Public Class UpgradeTests
     <Fact>
     Public Sub UpgradeRunsEveryStep()
         Using Site As New TestSite()
-            Site.Execute("SyvonixVistaReport.mdb", "CREATE TABLE AV_Users (UserId LONG, UserName TEXT(150)); INSERT INTO AV_Users VALUES (10, 'Ann')")
+            Site.Execute("SyvonixVistaReport.mdb", "CREATE TABLE AV_Users (UserId LONG, UserName TEXT(150)); INSERT INTO AV_Users VALUES (10, 'Ann');
+                CREATE TABLE AV_Language (LanguageId LONG); INSERT INTO AV_Language VALUES (2057)")
             Dim Server As Process = Site.StartServer()
             Assert.Equal(0, Site.Run())
             Assert.True(Server.WaitForExit(5000))
@@ -31,6 +32,8 @@ Public Class UpgradeTests
             Assert.Contains("PlugInId", Site.Columns("SyvonixVistaReport.mdb", "Events"))
             Assert.Contains("LatestSubPopMode", Site.Columns("SyvonixVistaReport.mdb", "AV_Users"))
             Assert.Equal({"10|Ann|"}, Site.Rows("SyvonixVistaReport.mdb", "SELECT UserId, UserName, UserLogin FROM AV_Users"))
+            Assert.Equal({"2057|.|,"}, Site.Rows("SyvonixVistaReport.mdb", "SELECT LanguageId, DecimalSymbol, ThousandsSeparator FROM AV_Language"))
+            Assert.Equal({"GroupId", "CompanyId", "GroupName", "TabStyleId", "Description"}, Site.Columns("SyvonixVistaReport.mdb", "AV_Groups").Take(5))
 
             Dim FileVersion As String = FileVersionInfo.GetVersionInfo(Path.Combine(AppContext.ApplicationPath, "SyvonixVistaCmn.dll")).FileVersion
             Assert.Equal({FileVersion}, Site.Rows("SyvonixVista.mdb", "SELECT Version FROM AV_DatabaseVersion"))
@@ -54,6 +57,16 @@ Public Class UpgradeTests
 
             Assert.Equal(0, Site.Run("/ignoreerrors"))
             Assert.NotEqual({"5.1"}, Site.Rows("SyvonixVista.mdb", "SELECT Version FROM AV_DatabaseVersion"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UnreadableSurveyListIsReportedAndTheSiteUnlocked()
+        Using Site As New TestSite()
+            Site.Execute("SyvonixVista.mdb", "DROP TABLE AV_Survey_Categories")
+            Assert.Equal(0, Site.Run("/IgnoreErrors"))
+            Assert.Contains("ERROR: Cannot read the surveys", TestSite.ErrorLog)
+            Assert.Contains("<add key=""WebSiteLocked"" value=""0"" />", File.ReadAllText(Path.Combine(AppContext.ApplicationPath, "AppSettings.xml")))
         End Using
     End Sub
 

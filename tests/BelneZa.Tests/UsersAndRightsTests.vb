@@ -17,12 +17,12 @@ Public Class UsersAndRightsTests
     Public Sub PlainUsersAreEncryptedAndEncryptedOnesLeft()
         Using Site As New TestSite()
             Site.Execute("SyvonixVista.mdb", "INSERT INTO AV_Users (UserId, UserName, UserLogin, UserPassword, UserEmail, LanguageId, isDeleted) VALUES
-                (1, 'Alice', 'alice', 'secret', 'alice@example.com', 2057, 0), (2, 'Bob', 'bob', 'p''w', 'bob@example.com', 2057, 0), (4, 'Dave', 'dave', 'pw', NULL, 2057, 0),
-                (3, @p0, @p1, @p2, @p3, -1, 0)", Cipher("EncryptData", "Carol"), Cipher("EncryptData", "carol"), Cipher("EncryptData", "c+3"), Cipher("EncryptData", "carol@example.com"))
+                (1, 'Alice', 'alice', 'secret', 'alice@example.com', 2057, 0), (2, 'Bob', 'bob', 'p''wé', 'bob@example.com', 2057, 0), (4, 'Dave', 'dave', 'pw', NULL, 2057, 0),
+                (3, @p0, @p1, @p2, @p3, -1, 0)", Cipher("EncryptData", "Carol {Zoë}"), Cipher("EncryptData", "carol"), Cipher("EncryptData", "c+3"), Cipher("EncryptData", "carol@example.com"))
             Dim Carol As List(Of String) = Site.Rows("SyvonixVista.mdb", "SELECT UserName, UserLogin, UserPassword, UserEmail FROM AV_Users WHERE UserId=3")
             Assert.Equal(0, Site.Run("/IgnoreErrors"))
             Dim Users As List(Of String) = Site.Rows("SyvonixVista.mdb", "SELECT UserName, UserLogin, UserPassword, UserEmail FROM AV_Users ORDER BY UserId")
-            Assert.Equal({"Alice|alice|secret|alice@example.com", "Bob|bob|p'w|bob@example.com", "Carol|carol|c+3|carol@example.com", "Dave|dave|pw|"},
+            Assert.Equal({"Alice|alice|secret|alice@example.com", "Bob|bob|p'wé|bob@example.com", "Carol {Zoë}|carol|c+3|carol@example.com", "Dave|dave|pw|"},
                          Users.Select(Function(Row) String.Join("|", Row.Split("|"c).Select(AddressOf Decrypt))))
             Assert.DoesNotContain("alice@example.com", Users(0))
             Assert.Equal(Carol, Site.Rows("SyvonixVista.mdb", "SELECT UserName, UserLogin, UserPassword, UserEmail FROM AV_Users WHERE UserId=3"))
@@ -38,7 +38,14 @@ Public Class UsersAndRightsTests
             Site.Execute("SyvonixVista.mdb", "ALTER TABLE AV_Rights ADD COLUMN isShowProfileColumns YESNO; INSERT INTO AV_Rights (RightId, RightName) VALUES (1, 'Administrator'), (2, 'Analyst'); INSERT INTO AV_Right_Options (RightId) VALUES (1), (2)")
             Site.FillNulls("AV_Rights", -1)
             Site.FillNulls("AV_Right_Options", -1)
-            Site.Execute("SyvonixVista.mdb", "UPDATE AV_Rights SET isShowProfileColumns=0, MaxFolderCount=7, FolderSaveLevel=2 WHERE RightId=2")
+            Site.Execute("SyvonixVista.mdb", "UPDATE AV_Rights SET isShowProfileColumns=0, MaxFolderCount=7, FolderSaveLevel=2 WHERE RightId=2;
+                CREATE TRIGGER ReadOnly BEFORE UPDATE OF Definition ON AV_Rights WHEN NEW.RightId=2 BEGIN SELECT RAISE(ABORT, 'read-only'); END")
+            Assert.Equal(0, Site.Run("/IgnoreErrors"))
+            Assert.Contains("ERROR: Cannot update the right 'Analyst'(2)", TestSite.ErrorLog)
+            Assert.Equal({"-1", "7"}, Site.Rows("SyvonixVista.mdb", "SELECT MaxFolderCount FROM AV_Rights ORDER BY RightId"))
+            Assert.Equal({"1", "2"}, Site.Rows("SyvonixVista.mdb", "SELECT RightId FROM AV_Right_Options"))
+
+            Site.Execute("SyvonixVista.mdb", "DROP TRIGGER ReadOnly")
             Assert.Equal(0, Site.Run("/IgnoreErrors"))
 
             Dim Definitions As List(Of String) = Site.Rows("SyvonixVista.mdb", "SELECT Definition FROM AV_Rights ORDER BY RightId")
