@@ -573,7 +573,10 @@ Partial Public Class Updater
         reader.Close()
         ' Files are renamed only after the updates have run, so every renamed file's content
         ' is already in the database.
-        Me.MyQuery.Execute(MyTransaction)
+        If Not Me.MyQuery.Execute(MyTransaction) Then
+            Me.Trace(PREFIX_ERROR_MESSAGE & "Cannot save the chart templates")
+            Return False
+        End If
 
         ' Rename files
         Me.RenameFiles(RenamedFileHash)

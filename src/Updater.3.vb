@@ -195,8 +195,11 @@ Partial Public Class Updater
         Loop
         reader.Close()
 
-        'Execute the transaction
-        MyQuery.Execute(trans)
+        'Execute the transaction; the obsolete fields are dropped only when it succeeds
+        If Not MyQuery.Execute(trans) Then
+            Trace(PREFIX_ERROR_MESSAGE & "Cannot save the upgraded settings")
+            Return False
+        End If
 
         'Drop obsoletes fields
         Dim arrDrop() As String

@@ -384,8 +384,11 @@ Partial Public Class Updater
                 .Close()
             End With
             ' The queued updates run as one transaction, and only after the reader has been
-            ' closed.
-            MyQuery.Execute(qt)
+            ' closed. Exports is kept when they fail.
+            If Not MyQuery.Execute(qt) Then
+                Trace(PREFIX_ERROR_MESSAGE & "Cannot save the portfolio settings")
+                Return False
+            End If
 
         End If
 

@@ -39,6 +39,23 @@ Public Class SettingsAndPortfolioTests
     End Sub
 
     <Fact>
+    Public Sub FailedSavesKeepTheOldColumnsAndFiles()
+        Using Site As New TestSite()
+            Site.Execute(MAIN, "INSERT INTO AV_Settings (SettingsId, CalculationsDefinition) VALUES (1, '<CALCS />'); INSERT INTO AV_Folders (FolderId, Exports) VALUES (1, '<exportOptions />');
+                ALTER TABLE AV_ChartTemplates ADD COLUMN SourceEngine LONG; INSERT INTO AV_ChartTemplates (ChartTemplateId, Name, Definition, SourceEngine) VALUES (1, 'Orina', '', 0)")
+            Site.FillNulls("AV_Settings", 1)
+            For Each Saved As String In {"MergeOptionsDefinition ON AV_Settings", "Settings ON AV_Folders", "Definition ON AV_ChartTemplates"}
+                Site.Execute(MAIN, "CREATE TRIGGER [" & Saved & "] BEFORE UPDATE OF " & Saved & " BEGIN SELECT RAISE(ABORT, 'read-only'); END")
+            Next
+            File.WriteAllText(Site.Root & "UserResources/Charts/ChartTemplate_1.nsv", "orina chart")
+            Assert.Equal(0, Site.Run("/IgnoreErrors"))
+            Assert.Contains("TotalRowsCaption", Site.Columns(MAIN, "AV_Settings"))
+            Assert.Contains("Exports", Site.Columns(MAIN, "AV_Folders"))
+            Assert.True(File.Exists(Site.Root & "UserResources/Charts/ChartTemplate_1.nsv"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PortfoliosGetTheirExportSettings()
         Using Site As New TestSite()
             Site.Execute(MAIN, "INSERT INTO AV_Folders (FolderId, Exports) VALUES (1, @p0), (2, '<exportOptions />')", EXPORTS)
