@@ -143,7 +143,7 @@ Partial Public Class Updater
         ' back as -1 afterwards only if it was true here.
         Dim bWebSiteAccess As Boolean = SyvonixCommon.Converter.ToBoolean(AppSettings(SyvonixCommon.AppSettings.eKey.WebSiteParameters))
         If bWebSiteAccess Then
-            AppSettings(SyvonixCommon.AppSettings.eKey.WebSiteParameters) = CStr(0)
+            AppSettings(SyvonixCommon.AppSettings.eKey.WebSiteParameters) = "0"
             AppSettings.Save()
         End If
 
@@ -303,7 +303,6 @@ Partial Public Class Updater
             Dim bMajor As Boolean = (m_MyVersion.Major = appVersion.Major)
             Dim bMinor As Boolean = (m_MyVersion.Minor = appVersion.Minor)
             Dim bBuild As Boolean = (m_MyVersion.Build = appVersion.Build)
-            Dim bRevision As Boolean = (m_MyVersion.Revision = appVersion.Revision)
             If bMajor Or bMinor Or bBuild Then Return False
             If Not VerifyUpdDatabase() Then Return False
         End If
@@ -334,9 +333,9 @@ Partial Public Class Updater
 
         If oReader.Read Then
             Dim oUpdVersion As New Version(oReader.Item("Version") & "")
-            Dim rAVersion As Version = SyvonixCommon.AppContext.ApplicationVersion
+            Dim appVersion As Version = SyvonixCommon.AppContext.ApplicationVersion
 
-            If oUpdVersion.CompareTo(rAVersion) < 0 Then
+            If oUpdVersion.CompareTo(appVersion) < 0 Then
                 oReader.Close()
                 m_strErrorMessage = "Incorrect version of UpdSyvonixVista database." & vbCrLf & "Source: SyvonixVista.csDatabase.VerifyUpdDatabase()"
                 Return False
@@ -525,19 +524,18 @@ Partial Public Class Updater
         Dim oTransaction As New SyvonixDAL.QueryTransaction
         Dim i As Integer = 0
         Dim fields As SyvonixDAL.IDbFieldCollection
-        Dim tblSchema2 As System.Data.DataTable
+        Dim tblTableSchema As System.Data.DataTable
         Dim j As Integer
         Dim sql As String
 
 
         For i = 0 To tblSchema.Rows.Count - 1
             If tblSchema.Rows(i).Item("TABLE_TYPE") = "TABLE" Then
-                tblSchema2 = MyQuery.GetSchemaTable(tblSchema.Rows(i).Item("TABLE_NAME"))
+                tblTableSchema = MyQuery.GetSchemaTable(tblSchema.Rows(i).Item("TABLE_NAME"))
                 ' {0} is used twice. For a number field Score in AV_Users: UPDATE [AV_Users] SET
                 ' [Score]=0 WHERE [Score] IS NULL.
-                sql = "UPDATE [" & tblSchema2.TableName & "] SET [{0}]={1} WHERE [{0}] IS NULL"
-                fields = SyvonixDAL.DbObjectFactory.GetDbFieldCollection(tblSchema2)
-                j = 0
+                sql = "UPDATE [" & tblTableSchema.TableName & "] SET [{0}]={1} WHERE [{0}] IS NULL"
+                fields = SyvonixDAL.DbObjectFactory.GetDbFieldCollection(tblTableSchema)
                 For j = 0 To fields.Count - 1
                     ' Number fields get 0 unless they are auto-increment; text fields get ''.
                     ' Fields of other types keep their nulls.
