@@ -108,7 +108,6 @@ Partial Public Class Updater
 
     Private Sub SyvonixVistaGroupSurveyPlugIn()
         Dim AlterSQLColumns() As String = Nothing
-        Dim UpdateSQLColumns() As String = Nothing
 
         Me.AddInArray(AlterSQLColumns, "PlugInId " & Me.GetFieldsType(eFieldsType.eLong, -1))
         Me.AddInArray(AlterSQLColumns, "GroupId " & Me.GetFieldsType(eFieldsType.eLong, -1))
@@ -119,7 +118,6 @@ Partial Public Class Updater
 
     Private Sub SyvonixVistaParameters()
         Dim AlterSQLColumns() As String = Nothing
-        Dim UpdateSQLColumns() As String = Nothing
 
         ' ParameterId is a plain long primary key, not auto-increment, so every inserted row
         ' has to bring its own id.
@@ -135,7 +133,6 @@ Partial Public Class Updater
 
     Private Sub SyvonixVistaPlugIns()
         Dim AlterSQLColumns() As String = Nothing
-        Dim UpdateSQLColumns() As String = Nothing
 
         ' Unlike AV_Parameters, PlugInId is numbered by the database.
         Me.AddInArray(AlterSQLColumns, "PlugInId " & Me.GetFieldsType(eFieldsType.eAutoIncrement, -1) & "  CONSTRAINT PlugInId PRIMARY KEY")
@@ -168,7 +165,6 @@ Partial Public Class Updater
 
     Private Sub SyvonixVistaPlugInParameters()
         Dim AlterSQLColumns() As String = Nothing
-        Dim UpdateSQLColumns() As String = Nothing
 
         Me.AddInArray(AlterSQLColumns, "PlugInId " & Me.GetFieldsType(eFieldsType.eLong, -1))
         Me.AddInArray(AlterSQLColumns, "ParameterId " & Me.GetFieldsType(eFieldsType.eLong, -1))
@@ -181,7 +177,6 @@ Partial Public Class Updater
 
     Private Sub SyvonixVistaPlugInTranslation()
         Dim AlterSQLColumns() As String = Nothing
-        Dim UpdateSQLColumns() As String = Nothing
 
         Me.AddInArray(AlterSQLColumns, "PlugInId " & Me.GetFieldsType(eFieldsType.eLong, -1))
         Me.AddInArray(AlterSQLColumns, "LanguageId " & Me.GetFieldsType(eFieldsType.eLong, -1))
@@ -194,7 +189,7 @@ Partial Public Class Updater
 
 #End Region
 
-#Region " Date for Version 52 "
+#Region " Data for version 52 "
 
     Private Sub SyvonixVistaChartTemplate()
         Dim AlterSQLColumns() As String = Nothing
@@ -277,7 +272,6 @@ Partial Public Class Updater
 
     Private Sub SyvonixVistaUserAdmin()
         Dim AlterSQLColumns() As String = Nothing
-        Dim UpdateSQLColumns() As String = Nothing
 
         Me.AddInArray(AlterSQLColumns, "UserId " & Me.GetFieldsType(eFieldsType.eLong, -1))
         Me.AddInArray(AlterSQLColumns, "ItemId " & Me.GetFieldsType(eFieldsType.eLong, -1))
@@ -288,7 +282,6 @@ Partial Public Class Updater
 
     Private Sub SyvonixVistaSurveyRemovedLanguages()
         Dim AlterSQLColumns() As String = Nothing
-        Dim UpdateSQLColumns() As String = Nothing
 
         Me.AddInArray(AlterSQLColumns, "SurveyId " & Me.GetFieldsType(eFieldsType.eLong, -1))
         Me.AddInArray(AlterSQLColumns, "LanguageId " & Me.GetFieldsType(eFieldsType.eLong, -1))
@@ -561,7 +554,7 @@ Partial Public Class Updater
             Me.Trace(Updater.PREFIX_ITEM_MESSAGE & String.Format("Updating chart {0}({1})", reader("Name"), reader("ChartTemplateId")))
 
             SQLString = "UPDATE AV_ChartTemplates set Definition='" & SyvonixDAL.Query.FormatString(SyvonixCommon.FileIO.EncodeFile(ChartFullPath)) & "' " &
-                        "WHERE " & "ChartTemplateId" & "=" & reader("ChartTemplateId")
+                        "WHERE ChartTemplateId=" & reader("ChartTemplateId")
             ' The updates are only collected here. They run together after the reader is
             ' closed, so the table is not written to while it is still being read.
             MyTransaction.Add(SQLString)
@@ -596,17 +589,17 @@ Partial Public Class Updater
 
         Me.Trace("Update the calculations from settings")
         Me.Trace("Please wait, this process can take several minutes...")
-        Me.Trace("--- Get translations of calculations")
+        Me.Trace(PREFIX_ITEM_MESSAGE & "Get translations of calculations")
 
         ' Get the translation keys of the different calculations
-        Dim Hash As New Hashtable
+        Dim CaptionKeys As New Hashtable
         Dim SQLString As String = "SELECT * FROM AV_Translation WHERE TranslationGroupId=10"
         Dim reader As IDataReader = Me.MyQuery.GetReader(SQLString)
         While reader.Read
             ' If several rows share a caption, the first one read supplies the key and later
             ' ones are ignored.
-            If Hash.ContainsKey(reader("TranslationCaption")) Then Continue While
-            Hash.Add(reader("TranslationCaption"), reader("TranslationKey"))
+            If CaptionKeys.ContainsKey(reader("TranslationCaption")) Then Continue While
+            CaptionKeys.Add(reader("TranslationCaption"), reader("TranslationKey"))
         End While
         reader.Close()
 
@@ -622,27 +615,27 @@ Partial Public Class Updater
             ' calculation headers, each carrying a Caption attribute.
             Dim XmlFile As String = reader("CalculationsDefinition")
 
-            Dim Doc1 As New XmlDocument
-            Doc1.LoadXml(XmlFile)
+            Dim Doc As New XmlDocument
+            Doc.LoadXml(XmlFile)
 
             Dim HasChanged As Boolean = False
-            For Index As Integer = 0 To Doc1.DocumentElement.ChildNodes.Count - 1
-                Dim NodeHeader As XmlNode = Doc1.DocumentElement.ChildNodes(Index)
+            For Index As Integer = 0 To Doc.DocumentElement.ChildNodes.Count - 1
+                Dim NodeHeader As XmlNode = Doc.DocumentElement.ChildNodes(Index)
                 Dim Attributes As XmlAttributeCollection = NodeHeader.Attributes
                 ' Get the infos from header
                 Dim Caption As String = SyvonixCommon.Converter.GetXmlValue(String.Empty, Attributes("Caption"))
                 ' Hashtable lookup is exact and case-sensitive. A caption with no matching
                 ' translation is left as it is.
-                If Hash.ContainsKey(Caption) Then
-                    Doc1.DocumentElement.ChildNodes(Index).Attributes("Caption").Value = CStr(Hash(Caption))
+                If CaptionKeys.ContainsKey(Caption) Then
+                    Doc.DocumentElement.ChildNodes(Index).Attributes("Caption").Value = CStr(CaptionKeys(Caption))
                     HasChanged = True
                 End If
             Next
             ' Only settings where at least one caption was replaced are rewritten. The others
             ' keep their stored XML unchanged.
             If HasChanged Then
-                SQLString = "UPDATE AV_Settings SET CalculationsDefinition='" & SyvonixDAL.Query.FormatString(Doc1.OuterXml) & "' " &
-                            "WHERE " & "SettingsId" & "=" & reader("SettingsId")
+                SQLString = "UPDATE AV_Settings SET CalculationsDefinition='" & SyvonixDAL.Query.FormatString(Doc.OuterXml) & "' " &
+                            "WHERE SettingsId=" & reader("SettingsId")
                 MyTransaction.Add(SQLString)
             End If
         End While
