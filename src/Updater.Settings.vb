@@ -7,7 +7,7 @@ Imports Analysis.XTab
 Imports SyvonixCommon
 Partial Public Class Updater
 
-#Region "31 to 32 Package"
+#Region "Settings and tasks"
 
     ''' <summary>
     ''' Upgrade the settings from 5.2 to 5.3
@@ -51,19 +51,19 @@ Partial Public Class Updater
                 .Edge.Caption = reader.Item("TotalEdgesCaption") & ""
             End With
 
-            Dim mo As IMergeOptionsCaptions = mergeOptions.Captions
-            mo.ShowCalculationCaptions = reader.Item("isShowCalculationCaption")
-            mo.QuestionCaptionsInTheirOwnRow = reader.Item("isEmptyRowForEachQ")
-            mo.EmptyRowPerQuestion = reader.Item("isEmptyRowAfterQ")
-            mo.EmptyRowPerResponse = reader.Item("isEmptyRowAfterR")
-            mo.ShowQuestionCaptionsInRow = reader.Item("isShowQCaptionsInRows")
-            mo.ShowResponseCaptionsInRow = reader.Item("isShowRCaptionsInRows")
-            mo.ShowQuestionCaptionsInColumn = reader.Item("isShowQCaptionsInCols")
-            mo.ShowQuestionCaptionsInEdge = reader.Item("isShowQCaptionsInEdges")
-            mo.SuperposeResponses = reader.Item("isSuperposeResponse")
-            mo.ShowColumnOrderLetterForSig = reader.Item("isShowColOrderLetter")
-            mo.ShowColumnOrderLetterInTotal = reader.Item("isTotalOrderLetter")
-            mo.ShowColumnOrderLetterInEdgeTotal = reader.Item("isEdgeTotalOrderLetter")
+            Dim captions As IMergeOptionsCaptions = mergeOptions.Captions
+            captions.ShowCalculationCaptions = reader.Item("isShowCalculationCaption")
+            captions.QuestionCaptionsInTheirOwnRow = reader.Item("isEmptyRowForEachQ")
+            captions.EmptyRowPerQuestion = reader.Item("isEmptyRowAfterQ")
+            captions.EmptyRowPerResponse = reader.Item("isEmptyRowAfterR")
+            captions.ShowQuestionCaptionsInRow = reader.Item("isShowQCaptionsInRows")
+            captions.ShowResponseCaptionsInRow = reader.Item("isShowRCaptionsInRows")
+            captions.ShowQuestionCaptionsInColumn = reader.Item("isShowQCaptionsInCols")
+            captions.ShowQuestionCaptionsInEdge = reader.Item("isShowQCaptionsInEdges")
+            captions.SuperposeResponses = reader.Item("isSuperposeResponse")
+            captions.ShowColumnOrderLetterForSig = reader.Item("isShowColOrderLetter")
+            captions.ShowColumnOrderLetterInTotal = reader.Item("isTotalOrderLetter")
+            captions.ShowColumnOrderLetterInEdgeTotal = reader.Item("isEdgeTotalOrderLetter")
 
             'Suppression
             With mergeOptions.Suppressions
@@ -119,7 +119,7 @@ Partial Public Class Updater
                 .BreakAccordingToPageLayout = reader.Item("isBreakAccordingLayout")
                 .CopyTotalRowsInBreaks = reader.Item("isCopyTotalRowsInBreak")
                 .CopyTotalColumnInBreaks = reader.Item("isCopyTotalColsInBreak")
-                .RunBrokenTabsIndependently = (reader.Item("isBreakIntoIndependentTables"))
+                .RunBrokenTabsIndependently = reader.Item("isBreakIntoIndependentTables")
                 .Transpose = reader.Item("isTranspose")
             End With
 
@@ -167,7 +167,7 @@ Partial Public Class Updater
             Try
                 ' Any failure while reading the export definition is ignored, and the merge
                 ' options keep the export settings they were created with.
-                mergeOptions.Export = (GetExportOptions(reader.Item("Exports") & ""))
+                mergeOptions.Export = GetExportOptions(reader.Item("Exports") & "")
             Catch
             End Try
 
@@ -177,8 +177,8 @@ Partial Public Class Updater
             doc.LoadXml(reader.Item("CalculationsDefinition") & "")
             ' The version 52 transformer reads the calculation XML in the old layout, and
             ' ToXml below writes it back in the new one.
-            Dim transformerFactory As ICalculationTransformer = CalculationTransformerFactory.GetTransformer(CalculationTransformerFactory.eCalculationTransformerVersion.Version52)
-            calculations = transformerFactory.GetCollection(doc.DocumentElement)
+            Dim transformer As ICalculationTransformer = CalculationTransformerFactory.GetTransformer(CalculationTransformerFactory.eCalculationTransformerVersion.Version52)
+            calculations = transformer.GetCollection(doc.DocumentElement)
 
             ' When no calculations are returned, the row keeps its CalculationsDefinition, but its
             ' merge options are still saved, as its obsolete columns are dropped below like every
@@ -187,11 +187,11 @@ Partial Public Class Updater
             ' are embedded between single quotes.
             trans.Add("UPDATE AV_Settings SET " _
                 & "MergeOptionsDefinition='" & FormatString(mergeOptions.ToXml()) _
-                    & "'" & "," _
-                & If(IsNothing(calculations), "", "CalculationsDefinition" & "='" & FormatString(calculations.ToXml()) _
-                    & "'" & ",") _
-                & "Version" & "=" & 53 _
-                & " WHERE " & "SettingsId" & "=" & reader.Item("SettingsId"))
+                    & "'," _
+                & If(IsNothing(calculations), "", "CalculationsDefinition='" & FormatString(calculations.ToXml()) _
+                    & "',") _
+                & "Version=53" _
+                & " WHERE SettingsId=" & reader.Item("SettingsId"))
         Loop
         reader.Close()
 
@@ -350,14 +350,14 @@ Partial Public Class Updater
         Trace("Update tasks")
         ' An element is True when a task type with that id already exists. Ids above 9 are
         ' ignored, and a negative id would be outside the array.
-        Dim unexistingEmail(9) As Boolean
+        Dim existingTaskType(9) As Boolean
         Dim query As String = "SELECT * FROM AV_TaskType"
         Dim reader As IDataReader = MyQuery.GetReader(query)
         Dim iId As Integer
         Do While reader.Read
             iId = reader.Item("TaskTypeId")
             If iId <= 9 Then
-                unexistingEmail(iId) = True
+                existingTaskType(iId) = True
             End If
         Loop
 
@@ -378,7 +378,7 @@ Partial Public Class Updater
         ' overwritten. For example, id 4 gets the translation key "lblTasks4". Slot 0 of the
         ' array is never checked.
         For iId = 1 To 9
-            If Not unexistingEmail(iId) Then
+            If Not existingTaskType(iId) Then
                 fields("TaskTypeId").Value = iId
                 fields("TranslationKey").Value = "lblTasks" & iId
                 query = GetInsertQuery("AV_TaskType", fields)
