@@ -2,10 +2,6 @@ Imports System.Xml
 
 Partial Public Class Updater
 
-#Region " Member Declaration "
-
-#End Region
-
 	Private Function UpdateAdminGroup() As Boolean
 		Me.Trace("Update admin group")
 		Dim rsReader As IDataReader
@@ -54,7 +50,7 @@ Partial Public Class Updater
 	Private Sub EncryptUserInformations()
 		Me.Trace("Encrypt the user informations")
 
-		Dim arls As New ArrayList()
+		Dim userRows As New ArrayList()
 
 		Dim MyQueryUpdate As SyvonixDAL.Query = SyvonixDAL.QueryFactory.GetQuery()
 
@@ -71,35 +67,35 @@ Partial Public Class Updater
 		' All rows are buffered and the reader closed before the first Save, so no write runs
 		' while the AV_Users reader is still open.
 		While rsSource.Read()
-			arls.Add(New SyvonixDAL.DbObjectComposite("AV_Users", "UserId", "UserName", dt, rsSource))
+			userRows.Add(New SyvonixDAL.DbObjectComposite("AV_Users", "UserId", "UserName", dt, rsSource))
 		End While
 		rsSource.Close()
 
 		Dim i As Integer = 0
-		Dim onErr As SyvonixDAL.DbObjectComposite
+		Dim userRow As SyvonixDAL.DbObjectComposite
 		Dim u As SyvonixUsers.User
 		Dim decryptedValue As String
-		For i = 0 To arls.Count - 1
-			onErr = CType(arls(i), SyvonixDAL.DbObjectComposite)
-			u = New SyvonixUsers.User(onErr)
+		For i = 0 To userRows.Count - 1
+			userRow = CType(userRows(i), SyvonixDAL.DbObjectComposite)
+			u = New SyvonixUsers.User(userRow)
 			' Only users whose Email comes back empty from the User constructor are rewritten;
 			' users with a readable email are left as they are.
 			If u.Email = String.Empty Then
-				decryptedValue = onErr("UserEmail").ValueAsString
+				decryptedValue = userRow("UserEmail").ValueAsString
 				decryptedValue = DecryptUserInfo(decryptedValue)
 				' A blank result from decrypting the stored email is read as plain text in every
 				' column, so the raw values are kept; otherwise all four columns are decrypted
 				' with the database key. Either way, Save writes them back.
 				If decryptedValue = String.Empty Then
-					u.Name = onErr("UserName").ValueAsString
-					u.Login = onErr("UserLogin").ValueAsString
-					u.Password = onErr("UserPassword").ValueAsString
-					u.Email = onErr("UserEmail").ValueAsString
+					u.Name = userRow("UserName").ValueAsString
+					u.Login = userRow("UserLogin").ValueAsString
+					u.Password = userRow("UserPassword").ValueAsString
+					u.Email = userRow("UserEmail").ValueAsString
 				Else
-					u.Name = DecryptUserInfo(onErr("UserName").ValueAsString)
-					u.Login = DecryptUserInfo(onErr("UserLogin").ValueAsString)
-					u.Password = DecryptUserInfo(onErr("UserPassword").ValueAsString)
-					u.Email = DecryptUserInfo(onErr("UserEmail").ValueAsString)
+					u.Name = DecryptUserInfo(userRow("UserName").ValueAsString)
+					u.Login = DecryptUserInfo(userRow("UserLogin").ValueAsString)
+					u.Password = DecryptUserInfo(userRow("UserPassword").ValueAsString)
+					u.Email = DecryptUserInfo(userRow("UserEmail").ValueAsString)
 				End If
 				If u.Save() = False Or IsNothing(u.LastException) = False Then
 					Me.Trace("Cannot save the user '" & u.Name & " (" & CStr(u.Id) & ")'" & vbNewLine & u.LastException.Message)
@@ -168,14 +164,14 @@ Partial Public Class Updater
 			Else
 				' The language also exists in the new database: keys it already has are updated,
 				' and the rest are inserted from that language's own rows.
-				Dim htINT As SyvonixCommon.HashList = Me.GetTranslations(Lg.Id)
-				If IsNothing(htINT) = True Then
+				Dim languageTranslations As SyvonixCommon.HashList = Me.GetTranslations(Lg.Id)
+				If IsNothing(languageTranslations) = True Then
 					Return False
 				End If
 				Dim j As Integer = 0
 				Dim tiTranslationItem As TranslationItem
-				For j = 0 To htINT.Count - 1
-					tiTranslationItem = CType(htINT(j), TranslationItem)
+				For j = 0 To languageTranslations.Count - 1
+					tiTranslationItem = CType(languageTranslations(j), TranslationItem)
 					If (Not ht.ContainsKey(tiTranslationItem.Key)) Then
 						QueryTransaction.Add(tiTranslationItem.ToInsertQuery())
 					Else
@@ -286,29 +282,29 @@ Partial Public Class Updater
         End If
 
 		'Update filename of the example styles
-		Dim strPathToSyvonixAnalysis As String = AppSettings(SyvonixCommon.AppSettings.eKey.SyvonixVistaRoot) & "Pages\Analyse\BuildTabStyle\ExampleStyle_{0}.xml"
+		Dim strExampleStylePath As String = AppSettings(SyvonixCommon.AppSettings.eKey.SyvonixVistaRoot) & "Pages\Analyse\BuildTabStyle\ExampleStyle_{0}.xml"
 		Dim strFilename As String
 
 		' File renames run outside the transaction. File.Move throws if the target already exists;
 		' that is only traced, and the method still returns True.
-		If IO.File.Exists(String.Format(strPathToSyvonixAnalysis, "-1")) = True Then
+		If IO.File.Exists(String.Format(strExampleStylePath, "-1")) = True Then
 			Dim strNewFilename As String
-			Dim strOldFilename As String = String.Format(strPathToSyvonixAnalysis, "-1")
-			strNewFilename = String.Format(strPathToSyvonixAnalysis, 2057)
+			Dim strOldFilename As String = String.Format(strExampleStylePath, "-1")
+			strNewFilename = String.Format(strExampleStylePath, 2057)
 			Try
 				IO.File.Move(strOldFilename, strNewFilename)
 			Catch
-				Me.Trace("ERROR: Cannot rename the file " & strOldFilename)
+				Me.Trace(PREFIX_ERROR_MESSAGE & "Cannot rename the file " & strOldFilename)
 			End Try
 		End If
-		If IO.File.Exists(String.Format(strPathToSyvonixAnalysis, "-2")) = True Then
+		If IO.File.Exists(String.Format(strExampleStylePath, "-2")) = True Then
 			Dim strNewFilename As String
-			Dim strOldFilename As String = String.Format(strPathToSyvonixAnalysis, "-2")
-			strNewFilename = String.Format(strPathToSyvonixAnalysis, 1036)
+			Dim strOldFilename As String = String.Format(strExampleStylePath, "-2")
+			strNewFilename = String.Format(strExampleStylePath, 1036)
 			Try
 				IO.File.Move(strOldFilename, strNewFilename)
 			Catch
-				Me.Trace("ERROR: Cannot rename the file " & strOldFilename)
+				Me.Trace(PREFIX_ERROR_MESSAGE & "Cannot rename the file " & strOldFilename)
 			End Try
 		End If
 
@@ -320,7 +316,6 @@ Partial Public Class Updater
 			Dim xmld As New XmlDocument()
 			xmld.Load(strFilename)
 
-			i = 0
 			bChange = False
 
 			' Only direct children of the root element are checked for an lg attribute. The file
@@ -373,9 +368,9 @@ Partial Public Class Updater
 			' KeyWordId order.
 			strSqlQuery = "Insert into AV_ScriptKeyWords (KeyWordId,LanguageId,KeyWordCaption,KeyWordInsertion,ToolTipTranslationKey,KeyWordType,KeyWordVersion) values (" & rsReader("KeyWordId") & "," & _
 				rsReader("LanguageId") & ",'" & _
-				SyvonixDAL.Query.FormatString(CStr(rsReader("KeyWordCaption") & "")) & "'," & _
-				"'" & SyvonixDAL.Query.FormatString(CStr(rsReader("KeyWordInsertion") & "")) & "','" & _
-				SyvonixDAL.Query.FormatString(CStr(rsReader("ToolTipTranslationKey") & "")) & "'," & _
+				SyvonixDAL.Query.FormatString(rsReader("KeyWordCaption") & "") & "'," & _
+				"'" & SyvonixDAL.Query.FormatString(rsReader("KeyWordInsertion") & "") & "','" & _
+				SyvonixDAL.Query.FormatString(rsReader("ToolTipTranslationKey") & "") & "'," & _
 				rsReader("KeyWordType") & "," & _
 				rsReader("KeyWordVersion") & ")"
 			Transaction.Add(strSqlQuery)
@@ -418,7 +413,7 @@ Partial Public Class Updater
 				rsReader("Type") & "," & _
 				rsReader("TotalInRow") & "," & _
 				rsReader("TotalInCol") & ",'" & _
-				SyvonixDAL.Query.FormatString(CStr(rsReader("TranslationKey") & "")) & "'," & _
+				SyvonixDAL.Query.FormatString(rsReader("TranslationKey") & "") & "'," & _
 				rsReader("Order") & "," & _
 				SyvonixDAL.Query.FormatBoolean(rsReader("isChecked")) & "," & _
 				SyvonixDAL.Query.FormatBoolean(rsReader("isNotMainCalc")) & ")"
@@ -458,15 +453,15 @@ Partial Public Class Updater
 			strSqlQuery = "Insert into AV_Menus ([MenuOrder],[ParentId],[MenuType],[Name],TranslationKey,[Action],isChecked,isDisabled,Mnemonic,[ShortCut],[IconSrc],ToolTipTransKey,isInToolBar,isContainSubMenu,isAdminOnly,AsPlugIn,AddSeparatorAfter) values (" & rsReader("MenuOrder") & "," & _
 				rsReader("ParentId") & "," & _
 				rsReader("MenuType") & ",'" & _
-				SyvonixDAL.Query.FormatString(CStr(rsReader("Name") & "")) & "','" & _
-				SyvonixDAL.Query.FormatString(CStr(rsReader("TranslationKey") & "")) & "','" & _
-				SyvonixDAL.Query.FormatString(CStr(rsReader("Action") & "")) & "'," & _
+				SyvonixDAL.Query.FormatString(rsReader("Name") & "") & "','" & _
+				SyvonixDAL.Query.FormatString(rsReader("TranslationKey") & "") & "','" & _
+				SyvonixDAL.Query.FormatString(rsReader("Action") & "") & "'," & _
 				SyvonixDAL.Query.FormatBoolean(rsReader("isChecked")) & "," & _
 				SyvonixDAL.Query.FormatBoolean(rsReader("isDisabled")) & ",'" & _
-				SyvonixDAL.Query.FormatString(CStr(rsReader("Mnemonic") & "")) & "','" & _
-				SyvonixDAL.Query.FormatString(CStr(rsReader("ShortCut") & "")) & "','" & _
-				SyvonixDAL.Query.FormatString(CStr(rsReader("IconSrc") & "")) & "','" & _
-				SyvonixDAL.Query.FormatString(CStr(rsReader("ToolTipTransKey") & "")) & "'," & _
+				SyvonixDAL.Query.FormatString(rsReader("Mnemonic") & "") & "','" & _
+				SyvonixDAL.Query.FormatString(rsReader("ShortCut") & "") & "','" & _
+				SyvonixDAL.Query.FormatString(rsReader("IconSrc") & "") & "','" & _
+				SyvonixDAL.Query.FormatString(rsReader("ToolTipTransKey") & "") & "'," & _
 				SyvonixDAL.Query.FormatBoolean(rsReader("isInToolBar")) & "," & _
 				SyvonixDAL.Query.FormatBoolean(rsReader("isContainSubMenu")) & "," & _
 				SyvonixDAL.Query.FormatBoolean(rsReader("isAdminOnly")) & "," & _
