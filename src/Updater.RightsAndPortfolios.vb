@@ -13,10 +13,6 @@ Imports System.Data
 
 Partial Public Class Updater
 
-#Region "Privates Members"
-
-#End Region
-
 #Region "Privates Functions"
 
     Private Function UpdateParameters() As Boolean
@@ -84,7 +80,7 @@ Partial Public Class Updater
         Dim dt As DataTable = MyQuery.GetSchemaTable("AV_Rights")
         Dim bModified As Boolean
 
-        Dim o As SyvonixDAL.DbObjectComposite
+        Dim oRow As SyvonixDAL.DbObjectComposite
         Dim oRight As SyvonixUsers.Right
 
         While dr.Read()
@@ -92,8 +88,8 @@ Partial Public Class Updater
             ' The flag is reset for every row, so only rights that actually received a new
             ' item are saved.
             bModified = False
-            o = New SyvonixDAL.DbObjectComposite("AV_Rights", "RightId", "RightName", dt, dr)
-            oRight = New SyvonixUsers.Right(o)
+            oRow = New SyvonixDAL.DbObjectComposite("AV_Rights", "RightId", "RightName", dt, dr)
+            oRight = New SyvonixUsers.Right(oRow)
 
             '-----------------------------------------------------------------------------------------
             'Settings:
@@ -147,7 +143,7 @@ Partial Public Class Updater
                 ' A failed save is traced only when LastException is set. Either way the loop
                 ' goes on to the next right, and the function still returns True.
                 If Not oRight.Save() AndAlso Not IsNothing(oRight.LastException) Then
-                    Trace("ERROR: Cannot update the right '" & oRight.Name & "'(" & oRight.Id & ")" & ControlChars.CrLf & oRight.LastException.Message)
+                    Trace(PREFIX_ERROR_MESSAGE & "Cannot update the right '" & oRight.Name & "'(" & oRight.Id & ")" & ControlChars.CrLf & oRight.LastException.Message)
                 End If
             End If
         End While
@@ -179,7 +175,7 @@ Partial Public Class Updater
                     oRight = New SyvonixUsers.Right(CInt(dr.Item("RID")))
 
                     'Authentification
-                    oRight.Authentication("PasswordExpiration").MaxUnits = CInt(-1)
+                    oRight.Authentication("PasswordExpiration").MaxUnits = -1
                     oRight.Authentication("PasswordQuality").Level = SyvonixUsers.Right.eLevel.CHARACTER
 
                     'Administration
@@ -374,7 +370,7 @@ Partial Public Class Updater
                     'store the settings
                     Dim sUpdateQuery As String = "UPDATE AV_Folders " & _
                                     " SET Settings='" & SyvonixDAL.Query.FormatString(settings.ToXml) & "'" & _
-                                    ",Version=" & CInt(210) & _
+                                    ",Version=210" & _
                                     " WHERE FolderId=" & CInt(.Item("FolderId"))
                     ' Updates are only queued while the reader is still open. Nothing is
                     ' written until the loop has finished.
@@ -395,7 +391,7 @@ Partial Public Class Updater
         ' Folders still at version 53 are moved to 210. This runs even when the reader could
         ' not be opened.
         Dim updateVersion As String = "UPDATE AV_Folders " & _
-                        " SET Version=" & CInt(210) & " " & _
+                        " SET Version=210 " & _
                         "WHERE Version=53"
         MyQuery.Execute(updateVersion)
 
