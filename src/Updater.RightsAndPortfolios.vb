@@ -458,7 +458,7 @@ Partial Public Class Updater
             ' Only items at version 52 or 53 produce a query. Items at any other version are
             ' left as they are.
             If qDr("Version") = 52 Then sQuery = GetPortfolioItemFrom52SQLQuery(qDr)
-            If qDr("Version") = 53 Then sQuery = GetPortfolioItemFrom530SQLQuery(schTable, qDr)
+            If qDr("Version") = 53 Then sQuery = GetPortfolioItemFrom53SQLQuery(schTable, qDr)
             ' An item that produced no query adds nothing to the transaction.
             If sQuery <> String.Empty Then qTrans.Add(sQuery)
 

@@ -23,7 +23,7 @@ Partial Public Class Updater
     ''' <param name="MyReader">Datareader</param>
     Private Function GetPortfolioItemFrom52SQLQuery(ByVal MyReader As IDataReader) As String
         ' Load the data object
-        Me.Trace(String.Format("--- Updating portfolio item '{0}' of survey '{1}' of '{2}' user ", MyReader("FolderContentTitle") & "[" & MyReader("FolderContentId") & "]", MyReader("SurveyName"), MyReader("UserName")))
+        Me.Trace(PREFIX_ITEM_MESSAGE & String.Format("Updating portfolio item '{0}' of survey '{1}' of '{2}' user ", MyReader("FolderContentTitle") & "[" & MyReader("FolderContentId") & "]", MyReader("SurveyName"), MyReader("UserName")))
 
         Dim FolderContentDefinition As String
         Dim i As Integer
@@ -31,20 +31,20 @@ Partial Public Class Updater
         Dim XTab As Analysis.XTab.IXTabDefinition
         Dim PortfolioItem As Analysis.UserData.IPortfolioItem
         Dim xmlTransform As XmlDocument
-        Dim pto As XmlNode
+        Dim ResultNode As XmlNode
 
         ' Set the portfolio item object 
         FolderContentDefinition = CType(MyReader("FolderContentDefinition"), String)
         xmlTransform = New XmlDocument
         ' Sometimes, the function 'xmlTransform.LoadXml' make some errors 
         xmlTransform.LoadXml(FolderContentDefinition)
-        pto = xmlTransform.DocumentElement
+        ResultNode = xmlTransform.DocumentElement
         ' Only definitions whose root is RESULT are converted. The empty string means no update
         ' query was built.
-        If pto.Name <> "RESULT" Then
+        If ResultNode.Name <> "RESULT" Then
             Return String.Empty
         End If
-        PortfolioElementAttributes = pto.Attributes
+        PortfolioElementAttributes = ResultNode.Attributes
 
         ' Load the survey object
         SyvonixCommon.AppContext.OpenSurvey(CType(MyReader("SurveyId"), Integer))
@@ -73,14 +73,13 @@ Partial Public Class Updater
         End If
 
         ' Loop on the QnX, QnY and the QnZ
-        i = 0
         ' Child nodes other than QnX, QnY and QnZ are ignored, and only the first child of each
         ' axis node is transformed.
-        For i = 0 To pto.ChildNodes.Count - 1
+        For i = 0 To ResultNode.ChildNodes.Count - 1
             Dim qnNode As XmlNode
             Dim TransformerQN As SyvonixSurvey.IQuestionTransformer
 
-            qnNode = pto.ChildNodes(i)
+            qnNode = ResultNode.ChildNodes(i)
             TransformerQN = SyvonixSurvey.QuestionTransformerFactory.GetTransformer(SyvonixSurvey.QuestionTransformerFactory.eQuestionTransformerVersion.QUES_TRANS_52)
             If qnNode.Name = "QnX" Then
                 Try
@@ -131,7 +130,7 @@ Partial Public Class Updater
         ' ToXml signals failure with an empty string, with or without LastException.
         If xmlResult = String.Empty Then
             If Not IsNothing(PortfolioItem.LastException) Then
-                Me.Trace(BelneZa.Updater.PREFIX_ERROR_MESSAGE & PortfolioItem.LastException.Message)
+                Me.Trace(PREFIX_ERROR_MESSAGE & PortfolioItem.LastException.Message)
             Else
                 Me.Trace(PREFIX_ERROR_MESSAGE & "Cannot transform the definition of portfolio to xml format")
             End If
@@ -141,17 +140,17 @@ Partial Public Class Updater
         ' Build the SQL update query 
         Dim UpdateQuery As String
         ' FolderContentId is appended unquoted, as a number.
-        UpdateQuery = "UPDATE AV_FolderContent SET FolderContentDefinition='" & SyvonixDAL.Query.FormatString(xmlResult) & "'" & "," & "Version" & "=" & 210 & " WHERE " & "FolderContentId" & "=" & MyReader("FolderContentId")
+        UpdateQuery = "UPDATE AV_FolderContent SET FolderContentDefinition='" & SyvonixDAL.Query.FormatString(xmlResult) & "',Version=210 WHERE FolderContentId=" & MyReader("FolderContentId")
 
         Return UpdateQuery
     End Function
 
     ''' <summary>Get the update portfolio item query from the 5.3 update query</summary>
     ''' <param name="MyReader">Datareader</param>
-    Private Function GetPortfolioItemFrom530SQLQuery(ByVal MyTableSchema As DataTable, ByVal MyReader As IDataReader) As String
+    Private Function GetPortfolioItemFrom53SQLQuery(ByVal MyTableSchema As DataTable, ByVal MyReader As IDataReader) As String
 
         ' Load the data object
-        Me.Trace(String.Format("--- Updating portfolio item '{0}' of survey '{1}' of '{2}' user ", MyReader("FolderContentTitle") & "[" & MyReader("FolderContentId") & "]", MyReader("SurveyName"), MyReader("UserName")))
+        Me.Trace(PREFIX_ITEM_MESSAGE & String.Format("Updating portfolio item '{0}' of survey '{1}' of '{2}' user ", MyReader("FolderContentTitle") & "[" & MyReader("FolderContentId") & "]", MyReader("SurveyName"), MyReader("UserName")))
         ' The composite is built from the table name, two column names, the table schema and the
         ' current reader row.
         Dim DbObjectComposite As New SyvonixDAL.DbObjectComposite("AV_FolderContent", "FolderContentId", "FolderContentTitle", MyTableSchema, MyReader)
@@ -169,7 +168,7 @@ Partial Public Class Updater
 
         ' Build the SQL update query 
         Dim UpdateQuery As String
-        UpdateQuery = "UPDATE AV_FolderContent SET FolderContentDefinition='" & SyvonixDAL.Query.FormatString(xmlResult) & "'" & "," & "Version" & "=" & 210 & " WHERE " & "FolderContentId" & "=" & MyReader("FolderContentId")
+        UpdateQuery = "UPDATE AV_FolderContent SET FolderContentDefinition='" & SyvonixDAL.Query.FormatString(xmlResult) & "',Version=210 WHERE FolderContentId=" & MyReader("FolderContentId")
 
         Return UpdateQuery
     End Function
@@ -185,7 +184,7 @@ Partial Public Class Updater
         Dim sSQL As String
         sSQL = "SELECT AV_Survey_Profiles.*, AV_Surveys.Name as SurveyName, AV_Users.UserName FROM (AV_Survey_Profiles INNER JOIN AV_Surveys ON AV_Survey_Profiles.SurveyId = AV_Surveys.SurveyId) INNER JOIN AV_Users ON AV_Survey_Profiles.UserId = AV_Users.UserId;"
 
-        ' Scan each portfolio item
+        ' Scan each profile
         Dim Reader As IDataReader
         ' All updates are queued and run only after the reader is closed, so the table is not
         ' modified while it is still being read.
@@ -196,7 +195,7 @@ Partial Public Class Updater
             ' written with the 5.3 version, a re-run skips them.
             If Reader("Version") = SyvonixSurvey.QuestionTransformerFactory.eQuestionTransformerVersion.QUES_TRANS_52 Then
 
-                Me.Trace(String.Format("--- Updating profile '{0}' of survey '{1}' of '{2}' user ", Reader("SurveyProfileName") & "[" & Reader("SurveyProfileId") & "]", Reader("SurveyName"), Reader("UserName")))
+                Me.Trace(PREFIX_ITEM_MESSAGE & String.Format("Updating profile '{0}' of survey '{1}' of '{2}' user ", Reader("SurveyProfileName") & "[" & Reader("SurveyProfileId") & "]", Reader("SurveyName"), Reader("UserName")))
                 SyvonixCommon.AppContext.OpenSurvey(CType(Reader("SurveyId"), Integer))
 
                 ' Update the profile definition
@@ -225,7 +224,7 @@ Partial Public Class Updater
                     xmlResult = QuestionCollection.ToXml
                     ' Build the SQL update query 
                     Dim UpdateQuery As String
-                    UpdateQuery = "UPDATE AV_Survey_Profiles SET SurveyProfileDefinition='" & SyvonixDAL.Query.FormatString(xmlResult) & "'" & "," & "Version" & "=" & SyvonixSurvey.QuestionTransformerFactory.eQuestionTransformerVersion.QUES_TRANS_53 & " WHERE " & "SurveyProfileId" & "=" & Reader("SurveyProfileId")
+                    UpdateQuery = "UPDATE AV_Survey_Profiles SET SurveyProfileDefinition='" & SyvonixDAL.Query.FormatString(xmlResult) & "',Version=" & SyvonixSurvey.QuestionTransformerFactory.eQuestionTransformerVersion.QUES_TRANS_53 & " WHERE SurveyProfileId=" & Reader("SurveyProfileId")
 
                     QnT.Add(UpdateQuery)
 
@@ -243,7 +242,7 @@ Partial Public Class Updater
 
 #Region "Update sub-population reader"
 
-    Private Function UpdateSubPopulations()
+    Private Function UpdateSubPopulations() As Boolean
         Me.Trace("Update the profile of questions...")
         Me.Trace("Please wait, this process can take several minutes...")
 
@@ -256,7 +255,7 @@ Partial Public Class Updater
         ' The user sub-population
         sSQL = "SELECT * FROM AV_Survey_SubPopulations WHERE Version<>53 and SubPopulationType=" & SyvonixAnalysis.ePopulationType.UserSubpopulation
 
-        ' Scan each portfolio item
+        ' Scan each sub-population
         Dim Reader As IDataReader
         Reader = MyQuery.GetReader(sSQL)
         ' If the return parameter is nothing then exit
@@ -264,11 +263,10 @@ Partial Public Class Updater
         Dim QnT As New SyvonixDAL.QueryTransaction
 
         While Reader.Read()
-            Me.Trace(String.Format("--- Updating the sub-population {0}({1})...", Reader("Caption"), Reader("SubPopulationId")))
+            Me.Trace(PREFIX_ITEM_MESSAGE & String.Format("Updating the sub-population {0}({1})...", Reader("Caption"), Reader("SubPopulationId")))
             SyvonixCommon.AppContext.OpenSurvey(CType(Reader("SurveyId"), Integer))
 
             Dim i As Integer
-            i = 0
             ' Each row has four question slots, QuestionId1..4, each paired with arrSel1..4.
             For i = 1 To 4
                 If IsDBNull(Reader("QuestionId" & i)) Then Continue For
@@ -297,12 +295,11 @@ Partial Public Class Updater
                     ' arrSel holds ';'-separated zero-based response indexes, which are rewritten
                     ' as entry codes by position. For example, "0;2" on a question whose responses
                     ' have entry codes A, B, C becomes "A;C".
-                    ArrSelValueList = Reader("arrSel" & i).ToString().Split(CType(";", Char))
+                    ArrSelValueList = Reader("arrSel" & i).ToString().Split(";"c)
                     ' Load the entry code from the response list order
                     Dim EntryCode As String
                     EntryCode = String.Empty
                     Dim j As Integer
-                    j = 0
                     For j = 0 To ArrSelValueList.Length - 1
                         ' Empty entries, such as the one after a trailing ';', are skipped.
                         If ArrSelValueList(j) = String.Empty Then Continue For
@@ -330,7 +327,7 @@ Partial Public Class Updater
                     ' Build the SQL update query 
                     Dim UpdateQuery As String
                     ' Each converted slot gets its own UPDATE, and each one sets Version=53.
-                    UpdateQuery = "UPDATE AV_Survey_SubPopulations SET arrSel" & i & "='" & SyvonixDAL.Query.FormatString(EntryCode) & "'," & "Version" & "=53 WHERE " & "SubPopulationId" & "=" & Reader("SubPopulationId")
+                    UpdateQuery = "UPDATE AV_Survey_SubPopulations SET arrSel" & i & "='" & SyvonixDAL.Query.FormatString(EntryCode) & "',Version=53 WHERE SubPopulationId=" & Reader("SubPopulationId")
 
                     QnT.Add(UpdateQuery)
                 End If
@@ -411,15 +408,13 @@ Partial Public Class Updater
         Dim ReaderServer As IDataReader
         ReaderServer = MyQuery.GetReader(sSQL)
 
-        Dim QnT1 As New SyvonixDAL.QueryTransaction
+        Dim QnT As New SyvonixDAL.QueryTransaction
         Dim IsFirst As Boolean
         IsFirst = True
         While ReaderServer.Read()
             ' Generate a new GuId
-            Dim myGuId As Guid
-            myGuId = Guid.NewGuid
             Dim myGuIdString As String
-            myGuIdString = myGuId.ToString
+            myGuIdString = Guid.NewGuid.ToString
 
             ' Add "bm8ae12n" to GUID of the first server
             If IsFirst Then
@@ -432,24 +427,23 @@ Partial Public Class Updater
             Else
                 ' Generate a new GuId, if the previous one has "bm8ae12n"
                 While myGuIdString.Substring(0, "bm8ae12n".Length) = "bm8ae12n"
-                    myGuId = Guid.NewGuid
-                    myGuIdString = myGuId.ToString
+                    myGuIdString = Guid.NewGuid.ToString
                 End While
             End If
 
             ' Update the Guid of the server
             Dim UpdateQuery As String
-            UpdateQuery = "UPDATE AV_Servers SET [GUID]='" & SyvonixDAL.Query.FormatString(myGuIdString) & "' WHERE " & "ServerId" & "=" & ReaderServer("ServerId")
-            QnT1.Add(UpdateQuery)
+            UpdateQuery = "UPDATE AV_Servers SET [GUID]='" & SyvonixDAL.Query.FormatString(myGuIdString) & "' WHERE ServerId=" & ReaderServer("ServerId")
+            QnT.Add(UpdateQuery)
         End While
         ReaderServer.Close()
 
         ' The version is stamped only on the row whose ServerName matches this machine. It runs in
         ' the same transaction as the GUID updates.
-        QnT1.Add("UPDATE AV_Servers SET [Version]='" & SyvonixDAL.Query.FormatString(SyvonixCommon.AppContext.ApplicationVersion.ToString) & "' WHERE ServerName='" & SyvonixDAL.Query.FormatString(SyvonixCommon.MachineInfo.GetName) & "'")
+        QnT.Add("UPDATE AV_Servers SET [Version]='" & SyvonixDAL.Query.FormatString(SyvonixCommon.AppContext.ApplicationVersion.ToString) & "' WHERE ServerName='" & SyvonixDAL.Query.FormatString(SyvonixCommon.MachineInfo.GetName) & "'")
 
         ' End the transaction
-        MyQuery.Execute(QnT1)
+        MyQuery.Execute(QnT)
 
         Me.Trace("The servers information was successfully updated!")
 
@@ -478,7 +472,7 @@ Partial Public Class Updater
 
         ' Get the last modification date of 'SyvonixVistaCmn.dll' 
         Dim FilePath As String
-        FilePath = SyvonixCommon.AppContext.ApplicationPath + "\" + "SyvonixVistaCmn.dll"
+        FilePath = SyvonixCommon.AppContext.ApplicationPath + "\SyvonixVistaCmn.dll"
         Dim FileObj As New IO.FileInfo(FilePath)
 
         Dim DateLastModifiedOADate As Double
@@ -530,22 +524,21 @@ Partial Public Class Updater
         Me.Trace("Update the application settings")
 
         ' Read the values 
-        Dim str As String
-        Dim str2 As String
+        Dim RegistryValue As String
 
 
         ' Get new key in registry
-        str = SyvonixCommon.DbRegistry.ReadKey(REG_PATH, "EncryptionKey")
+        RegistryValue = SyvonixCommon.DbRegistry.ReadKey(REG_PATH, "EncryptionKey")
         ' An empty registry value leaves the existing setting unchanged.
-        If str.Length <> 0 Then AppSettings(SyvonixCommon.AppSettings.eKey.SessionEncryptionKey) = str
-        str = SyvonixCommon.DbRegistry.ReadKey(REG_PATH, "XSSAllowedElements")
-        If str.Length <> 0 Then AppSettings(SyvonixCommon.AppSettings.eKey.XSSAllowedElements) = str
+        If RegistryValue.Length <> 0 Then AppSettings(SyvonixCommon.AppSettings.eKey.SessionEncryptionKey) = RegistryValue
+        RegistryValue = SyvonixCommon.DbRegistry.ReadKey(REG_PATH, "XSSAllowedElements")
+        If RegistryValue.Length <> 0 Then AppSettings(SyvonixCommon.AppSettings.eKey.XSSAllowedElements) = RegistryValue
 
         ' Get the Sessions Port
-        str2 = SyvonixCommon.DbRegistry.ReadKey(REG_PATH, "SessionPort")
-        If str2.Length <> 0 Then AppSettings(SyvonixCommon.AppSettings.eKey.SessionsPort) = str2
-        str2 = SyvonixCommon.DbRegistry.ReadKey(REG_PATH, "DefaultRemoteIp")
-        If str2.Length <> 0 Then AppSettings(SyvonixCommon.AppSettings.eKey.DefaultRemoteIP) = str2
+        RegistryValue = SyvonixCommon.DbRegistry.ReadKey(REG_PATH, "SessionPort")
+        If RegistryValue.Length <> 0 Then AppSettings(SyvonixCommon.AppSettings.eKey.SessionsPort) = RegistryValue
+        RegistryValue = SyvonixCommon.DbRegistry.ReadKey(REG_PATH, "DefaultRemoteIp")
+        If RegistryValue.Length <> 0 Then AppSettings(SyvonixCommon.AppSettings.eKey.DefaultRemoteIP) = RegistryValue
 
 
         ' Remove the keys in registry 
@@ -592,7 +585,7 @@ Partial Public Class Updater
         Dim FileContent As String
         FileContent = String.Empty
 
-        FileName = AppSettings.Item(SyvonixCommon.AppSettings.eKey.AppRootServerResourcesPath) + "\" + "PageSplash.htm"
+        FileName = AppSettings.Item(SyvonixCommon.AppSettings.eKey.AppRootServerResourcesPath) + "\PageSplash.htm"
         If Not IO.File.Exists(FileName) Then
             Me.Trace(PREFIX_ERROR_MESSAGE & "The splash page was not found")
             Return
@@ -619,7 +612,7 @@ Partial Public Class Updater
             sw.Write(FileContent)
             sw.Close()
         Catch ex As Exception
-            Me.Trace(BelneZa.Updater.PREFIX_ERROR_MESSAGE & "Cannot update the splash page" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace)
+            Me.Trace(PREFIX_ERROR_MESSAGE & "Cannot update the splash page" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace)
         End Try
 
     End Sub
