@@ -57,10 +57,10 @@ Partial Public Class Updater
     End Enum
 #End Region
 
-#Region "private variables & constants"
+#Region "Helpers and log"
 
 
-#Region "Not implemented methods"
+#Region "Table and file helpers"
     Private Sub CleanDirectories()
         Dim ArrayOfTemporaryFilesFolders() As String
         Dim strResourcesPath As String
@@ -107,13 +107,13 @@ Partial Public Class Updater
         Next
     End Sub
 
-    Private Sub RenameFiles(ByVal Transaction As Hashtable)
+    Private Sub RenameFiles(ByVal RenamedFiles As Hashtable)
         Dim key As Object
-        For Each key In Transaction.Keys
+        For Each key In RenamedFiles.Keys
             Try
-                File.Move(key.ToString, Transaction(key).ToString)
+                File.Move(key.ToString, RenamedFiles(key).ToString)
             Catch ex As Exception
-                Trace(PREFIX_ERROR_MESSAGE & "Cannot rename the file " & key.ToString & " to " & Transaction(key).ToString & vbCrLf & ex.Message)
+                Trace(PREFIX_ERROR_MESSAGE & "Cannot rename the file " & key.ToString & " to " & RenamedFiles(key).ToString & vbCrLf & ex.Message)
             End Try
         Next
     End Sub
@@ -137,7 +137,7 @@ Partial Public Class Updater
     ''' <param name="ArrayOfValues">Array of corresponding values</param>
     ''' <remarks></remarks>
     Private Sub AddFields(ByRef Database As SyvonixDAL.Query, ByVal TableName As String, ByVal ArrayOfFields() As String, Optional ByVal ArrayOfValues() As String = Nothing)
-        Dim FieldsAdded(ArrayOfFields.Length - 1) As Boolean
+        Dim AddFailed(ArrayOfFields.Length - 1) As Boolean
         Dim i As Integer
         Dim strQuery As String
         For i = 0 To ArrayOfFields.Length - 1
@@ -149,17 +149,17 @@ Partial Public Class Updater
                     strQuery = "ALTER TABLE " & TableName & " ADD " & ArrayOfFields(i)
             End Select
             If Not Database.Execute(strQuery) Then
-                FieldsAdded(i) = True
+                AddFailed(i) = True
             Else
                 Trace("Add field '" & ArrayOfFields(i) & "' in " & TableName)
-                FieldsAdded(i) = False
+                AddFailed(i) = False
             End If
         Next
 
         If Not IsNothing(ArrayOfValues) Then
             Dim strUpdateQuery As String
             For i = 0 To ArrayOfValues.Length - 1
-                If Not FieldsAdded(i) And ArrayOfValues(i) <> String.Empty Then
+                If Not AddFailed(i) And ArrayOfValues(i) <> String.Empty Then
                     strUpdateQuery = "Update " & TableName & " set " & ArrayOfValues(i)
                     Database.Execute(strUpdateQuery)
                 End If
@@ -285,7 +285,6 @@ Partial Public Class Updater
         Dim strQuery As String 'String containing the query
 
         'Build the string containing the fields and their type
-        i = 0
         For i = 0 To ArrayOfFields.Length - 1
 
             If strAllFields <> "" Then
@@ -482,7 +481,6 @@ Partial Public Class Updater
             Dim lngBytesProcessed As Long
             Dim lngInputLength As Long
             Dim lngBytesToProcess As Long
-            Dim intWorkByte As Integer
             Dim lngLen As Integer
             Dim strTemp As String
 
@@ -494,8 +492,6 @@ Partial Public Class Updater
                 Return ""
             End If
 
-            intWorkByte = 0
-
             ' Setup the encryption objects
             objDES = New DESCryptoServiceProvider
 
@@ -504,8 +500,6 @@ Partial Public Class Updater
             objCryptStream = New MemoryStream
 
             objDecrypt = New CryptoStream(objCryptStream, objDESTransform, CryptoStreamMode.Write)
-
-            ReDim bytDecrypted(Data.Length - 1)
 
             Try
                 bytDecrypted = System.Convert.FromBase64CharArray(Data.ToCharArray, 0, Data.Length)
@@ -540,8 +534,6 @@ Partial Public Class Updater
                 lngLen = CInt(strTemp.Substring(0, 5))
 
                 strTemp = strTemp.Substring(5, lngLen)
-
-                intWorkByte = CInt(objCryptStream.Length())
 
             Catch objException As Exception
                 m_strError = "ERROR: Cannot uncrypt. Non-conform key or corrupted data."
