@@ -20,10 +20,10 @@ Partial Public Class Updater
 			Return False
 		End If
 
-		Dim ht As New Hashtable
+		Dim groupSurveys As New Hashtable
 		While rsReader.Read()
-			If ht.ContainsKey(rsReader("SurveyId")) = False Then
-				ht.Add(rsReader("SurveyId"), rsReader("SurveyId"))
+			If groupSurveys.ContainsKey(rsReader("SurveyId")) = False Then
+				groupSurveys.Add(rsReader("SurveyId"), rsReader("SurveyId"))
 			End If
 		End While
 		rsReader.Close()
@@ -36,7 +36,7 @@ Partial Public Class Updater
 		End If
 
 		While rsReader.Read()
-			If ht.ContainsKey(rsReader("SurveyId")) = False Then
+			If groupSurveys.ContainsKey(rsReader("SurveyId")) = False Then
 				' Gives group 1 access to a survey it does not yet hold, so rerunning the step
 				' adds nothing twice.
 				SyvonixSurvey.SurveySettingsFactory.AddSurvey(CInt(rsReader("SurveyId")), 1)
@@ -136,12 +136,12 @@ Partial Public Class Updater
 		For i = 0 To ListOfLanguages.Count - 1
 			Dim Lg As SyvonixCommon.ILanguage = SyvonixCommon.LanguageFactory.GetLanguage(CInt(ListOfLanguages.GetKey(i)))
 			Dim bUpdate As Boolean
-			Dim ht As Hashtable = New Hashtable()
+			Dim heldKeys As Hashtable = New Hashtable()
 			Dim rsReader As IDataReader = Me.MyQuery.GetReader(String.Format(SQL_QUERY_GET_TRANSLATION, Lg.Id))
 			If IsNothing(rsReader) = False Then
 				While rsReader.Read()
-					If ht.ContainsKey(rsReader("TranslationKey")) = False Then
-						ht.Add(rsReader("TranslationKey"), True)
+					If heldKeys.ContainsKey(rsReader("TranslationKey")) = False Then
+						heldKeys.Add(rsReader("TranslationKey"), True)
 					End If
 				End While
 				rsReader.Close()
@@ -156,7 +156,7 @@ Partial Public Class Updater
 				Dim tiTranslationItem As TranslationItem
 				For j = 0 To ListOfTranslation.Count - 1
 					tiTranslationItem = CType(ListOfTranslation(j), TranslationItem)
-					If (Not ht.ContainsKey(tiTranslationItem.Key)) Then
+					If (Not heldKeys.ContainsKey(tiTranslationItem.Key)) Then
 						tiTranslationItem.LanguageId = Lg.Id
 						QueryTransaction.Add(tiTranslationItem.ToInsertQuery())
 					End If
@@ -172,7 +172,7 @@ Partial Public Class Updater
 				Dim tiTranslationItem As TranslationItem
 				For j = 0 To languageTranslations.Count - 1
 					tiTranslationItem = CType(languageTranslations(j), TranslationItem)
-					If (Not ht.ContainsKey(tiTranslationItem.Key)) Then
+					If (Not heldKeys.ContainsKey(tiTranslationItem.Key)) Then
 						QueryTransaction.Add(tiTranslationItem.ToInsertQuery())
 					Else
 						QueryTransaction.Add(tiTranslationItem.ToUpdateQuery())
